@@ -107,7 +107,8 @@ Public Class MobilePhone
 
         Sub loadMovie(ByVal Index As Integer)
             'Find XML
-            If XML_Titles.Count > Index Then
+            If XML_String.Count = 0 Then ReadFile(Game.InstallFolder & "\TV\tvplaylists.xml")
+            If XML_String.Count > Index Then
                 Native.Function.Call("SET_CURRENT_MOVIE", XML_String(Index))
                 Native.Function.Call("PLAY_MOVIE")
                 TV_PLAYLIST_INDEX = Index
@@ -281,14 +282,13 @@ Public Class MobilePhone
         Public HUD_TEXT_BACKGROUND As Boolean
 
         ''' <summary>
-        ''' These collections are never created in this class. The host must assign them before any
-        ''' add, set or draw call uses them.
+        ''' The main and displayed menus are created with the class, empty.
         ''' </summary>
-        Property PHONE_MENU As Collection(Of MenuItem)
-        Property DISPLAYING_MENU As Collection(Of MenuItem)
+        Property PHONE_MENU As New Collection(Of MenuItem)
+        Property DISPLAYING_MENU As New Collection(Of MenuItem)
         Property DISPLAYING_MENU_P As Collection(Of MenuItem)
         Public Function addMenuItem(ByVal Menu As Collection(Of MenuItem), ByVal Name As String, Optional ByVal Message As String = "") As Integer
-            addMenuItem = DISPLAYING_MENU.Count
+            addMenuItem = Menu.Count
             Dim TheMenuItem As New MenuItem(Name, False, New Collection(Of MenuItem), Message)
             Menu.Add(TheMenuItem)
         End Function
@@ -517,8 +517,8 @@ Public Class MobilePhone
         If Native.Function.Call(Of Integer)("GET_ASCII_JUST_PRESSED", &H20, key) Then
             SMS_REPLY &= " "
         ElseIf Native.Function.Call(Of Integer)("GET_ASCII_JUST_PRESSED", &H8, key) Then
-            If (SMS_REPLY.Length - 2) >= 0 Then
-                SMS_REPLY = SMS_REPLY.Remove(SMS_REPLY.Length - 2)
+            If (SMS_REPLY.Length - 1) >= 0 Then
+                SMS_REPLY = SMS_REPLY.Remove(SMS_REPLY.Length - 1)
             Else
                 SMS_REPLY = ""
             End If

@@ -4,6 +4,7 @@ Imports GTA
 Imports Microsoft.VisualBasic
 
 Public Class MyScript
+    Inherits Script
     ''' <summary>
     ''' WithEvents lets the Handles clauses below bind to this field; assigning a new phone here
     ''' moves both handlers to it.
@@ -17,10 +18,12 @@ Public Class MyScript
         Mobile.HUD.addMenuItem(F, "Menu1", "~r~Welcome")
         Mobile.HUD.addMenuItem(F, "Menu2", "~g~Welcome")
         Mobile.HUD.addMenuItem(F, "Menu3", "~b~Welcome")
+        Mobile.HUD.setMainMenu(F)
+        Mobile.Media = New MyMedia()
     End Sub
     Public Sub MobileEvents(EventType As MobilePhone.PhoneEventType, Sender As String, Message As String, Index As Integer) Handles Mobile.PhoneEvents
         Select Case EventType
-            Case MobilePhone.PhoneEventType.Button_Pressed
+            Case MobilePhone.PhoneEventType.Navigation
                 ' Every button press shows the same text; Sender, Message and Index are ignored.
                 GTA.Game.DisplayText("Heyy")
         End Select
@@ -40,10 +43,10 @@ Public Class MyScript
         End Sub
         Private Sub X_MediaEvent(EventType As MobilePhone.PhoneMedia.MediaEventType, Sender As String, Message As String) Handles Me.MediaEvent
             Select Case EventType
-                Case MobilePhone.PhoneMedia.MediaEventType.Load_Player_Completed
+                Case MobilePhone.PhoneMedia.MediaEventType.LoadingPhoto
                     ' A completed load shows nothing.
                     Exit Sub
-                Case MobilePhone.PhoneMedia.MediaEventType.Show_Loading_Movie
+                Case MobilePhone.PhoneMedia.MediaEventType.LoadingMovie
                     GTA.Game.DisplayText("Loading Movie")
             End Select
         End Sub

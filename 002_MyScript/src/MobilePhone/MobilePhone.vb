@@ -260,7 +260,7 @@ Namespace MobilePhone
 
         Private Sub contactEventHandler(ByVal m As PhoneContacts.ContactEventType, ByVal Sender As String, ByVal Message As String) Handles Contacts.ContactEvent
             Select Case m
-                Case PhoneContacts.ContactEventType.Single
+                Case PhoneContacts.ContactEventType.IncomingCall
                     ' An incoming call shows the caller as the only item, and back returns to the
                     ' main menu. Setting IN_NUMBER starts the ring loop in the call screen.
                     SCREEN_OFFSET = 0
@@ -272,14 +272,14 @@ Namespace MobilePhone
                     IN_NUMBER = Sender
                     PHONE_SUB_TASK = PhoneSubTask.DRAW_CALL_SCREEN
                     RaiseEvent PhoneEvents(PhoneEventType.Calls, Sender, Message, 0)
-                Case PhoneContacts.ContactEventType.Inbox
+                Case PhoneContacts.ContactEventType.IncomingSMS
                     ' The SMS sound plays only if the previous sound has finished, so it never
                     ' cuts off a ring or key tone.
                     If Media.hasPreviousSoundFinished Then
                         Media.MOBILE_SOUND = Globals.playSoundFromPed("MOBILE_PHONE_SMS_RECIEVE", Game.LocalPlayer.Character, True)
                     End If
                     RaiseEvent PhoneEvents(PhoneEventType.Messaging, Sender, Message, 0)
-                Case PhoneContacts.ContactEventType.OutNumber
+                Case PhoneContacts.ContactEventType.OutgoingCall
                     SCREEN_OFFSET = 0
                     SelectedItem = 0
                     HUD.setPreviousDisplayMenu(HUD.getMainMenu)
@@ -291,7 +291,7 @@ Namespace MobilePhone
                     OUT_NUMBER = Message
                     PHONE_SUB_TASK = PhoneSubTask.DRAW_CALL_SCREEN
                     RaiseEvent PhoneEvents(PhoneEventType.Calls, Sender, Message, 0)
-                Case PhoneContacts.ContactEventType.Outbox
+                Case PhoneContacts.ContactEventType.OutgoingSMS
                     RaiseEvent PhoneEvents(PhoneEventType.Messaging, Sender, Message, 0)
             End Select
         End Sub
@@ -334,9 +334,9 @@ Namespace MobilePhone
 
         Private Sub cameraEventHandler(ByVal e As PhoneCamera.PhoneCameraEventType, ByVal sender As String, ByVal Message As String) Handles Camera.PhoneCameraEvent
             Select Case e
-                Case PhoneCamera.PhoneCameraEventType.CloseFullScreen
+                Case PhoneCamera.PhoneCameraEventType.CameraFullScreen
                     RaiseEvent PhoneEvents(PhoneEventType.TV, "camera", "fullscreen", 0)
-                Case PhoneCamera.PhoneCameraEventType.OpenPopup
+                Case PhoneCamera.PhoneCameraEventType.CameraOn
                     Dim mList As New Collection(Of MenuItem)
                     HUD.setPreviousDisplayMenu(HUD.getDisplayMenu)
                     HUD.getDisplayMenu.Clear()
@@ -345,7 +345,7 @@ Namespace MobilePhone
                     HUD.setDisplayMenu(mList)
                     PHONE_SUB_TASK = PhoneSubTask.DRAW_CAMERA
                     RaiseEvent PhoneEvents(PhoneEventType.Camera, "camera", "on", 0)
-                Case PhoneCamera.PhoneCameraEventType.ClosePopup
+                Case PhoneCamera.PhoneCameraEventType.CameraOff
                     PHONE_SUB_TASK = PhoneSubTask.DRAW_MENU
                     RaiseEvent PhoneEvents(PhoneEventType.Camera, "camera", "off", 0)
             End Select
@@ -769,7 +769,7 @@ Namespace MobilePhone
                     Native.Function.Call("DRAW_RECT", 0.5, 0.5, 1.0, 1.0, HUD.getBackgroundColor.Red, HUD.getBackgroundColor.Green, HUD.getBackgroundColor.Blue, 255)
                     drawfakePhoneMenu()
 
-                Case PhoneSubTask.DRAW_MOVIE
+                Case PhoneSubTask.DRAW_SCREEN
                     clearScreen(TEXTURE_DICTIONARY)
                     If PreventEvents = False Then loopPhoneMain()
                     Native.Function.Call("DRAW_RECT", 0.5, 0.5, 1.0, 1.0, HUD.getBackgroundColor.Red, HUD.getBackgroundColor.Green, HUD.getBackgroundColor.Blue, HUD.getBackgroundColor.Alpha)
@@ -780,6 +780,7 @@ Namespace MobilePhone
                     clearScreen(TEXTURE_DICTIONARY)
                     If Media.FAKE_DICTIONARY > 0 And Media.FAKE_PHOTO > 0 Then
                         If PreventEvents = False Then loopPhoneMain()
+                        loopImageViewer()
                         ' On a nonzero render target the photo is drawn at half height. The camera
                         ' branch below makes the same split by testing for 0.
                         If TEXTURE_DICTIONARY > 0 Then
@@ -821,7 +822,7 @@ Namespace MobilePhone
                     Native.Function.Call("SET_TEXT_CENTRE", True)
                     Native.Function.Call("DISPLAY_TEXT_WITH_LITERAL_STRING", 0.5, 0.2, "STRING", SMS_REPLY)
 
-                Case PhoneSubTask.DRAW_BOOT_UP
+                Case PhoneSubTask.DRAW_MOVIE
 
                     If PreventEvents = False Then loopPhoneMain()
 

@@ -1,0 +1,51 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports GTA
+Imports GTA.StandIn
+Imports Xunit
+
+''' <summary>003's MyScript as the host creates it, on 001's phone.</summary>
+Public Class MyScriptTests
+    Private ReadOnly Script As Global.MyScript.MyScript
+
+    Public Sub New()
+        Host.Reset()
+        Script = New Global.MyScript.MyScript()
+    End Sub
+
+    Private Shared Function Drawn() As List(Of String)
+        Return Host.CallsOf("DISPLAY_TEXT_WITH_LITERAL_STRING").Select(Function(C) CStr(C.Arguments(3))).ToList()
+    End Function
+
+    <Fact>
+    Public Sub F1OpensThePhoneWithTheMenuAndAClickShowsHeyy()
+        Host.KeyDown(Keys.F1)
+        Host.Tick()
+        Assert.Equal({"MyMod", "Menu1", "Menu2", "Menu3"}, Drawn())
+        Assert.Empty(Host.Texts)
+
+        Host.Clicks.Add(1)
+        Host.Tick()
+        Assert.Equal({"Heyy"}, Host.Texts)
+    End Sub
+
+    <Fact>
+    Public Sub F12DestroysThePhone()
+        Host.KeyDown(Keys.F1)
+        Host.KeyDown(Keys.F12)
+        Assert.Single(Host.CallsOf("DESTROY_MOBILE_PHONE"))
+        Host.Calls.Clear()
+        Host.Tick()
+        Assert.Empty(Drawn())
+        Assert.Empty(Host.CallsOf("GET_MOBILE_PHONE_RENDER_ID"))
+    End Sub
+
+    <Fact>
+    Public Sub TheMediaShowsLoadingMovieWhenThePhoneLoadsAMovie()
+        Dim Phone = CType(GetType(Global.MyScript.MyScript).GetProperty("Mobile", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Script), MobilePhone)
+        Assert.IsType(Of Global.MyScript.MyScript.MyMedia)(Phone.Media)
+        Phone.Media.loadMovie(0)
+        Assert.Equal({"Loading Movie"}, Host.Texts)
+        Assert.Equal("intro", Host.CallsOf("SET_CURRENT_MOVIE").Single().Arguments(0))
+    End Sub
+End Class
