@@ -158,9 +158,7 @@ Namespace StandIn
 
         Public Sub Main(ByVal Files() As String)
             For Each File As String In Files
-                For Each T As Type In Reflection.Assembly.LoadFrom(File).GetExportedTypes()
-                    If T.IsSubclassOf(GetType(Script)) AndAlso Not T.IsAbstract Then Run("load " & T.Name, Sub() Activator.CreateInstance(T))
-                Next
+                Load(File)
             Next
             Dim Line As String = Console.ReadLine()
             Do Until Line Is Nothing
@@ -168,6 +166,13 @@ Namespace StandIn
                 If Words.Length > 0 AndAlso Not Words(0).StartsWith("#") Then Command(Words)
                 Line = Console.ReadLine()
             Loop
+        End Sub
+
+        ''' <summary>Creates each public Script class of the assembly, as the hook does.</summary>
+        Public Sub Load(ByVal File As String)
+            For Each T As Type In Reflection.Assembly.LoadFrom(File).GetExportedTypes()
+                If T.IsSubclassOf(GetType(Script)) AndAlso Not T.IsAbstract Then Run("load " & T.Name, Sub() Activator.CreateInstance(T))
+            Next
         End Sub
 
         Private Sub Command(ByVal Words() As String)

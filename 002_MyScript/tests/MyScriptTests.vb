@@ -13,7 +13,8 @@ Public Class MyScriptTests
 
     Public Sub New()
         Host.Reset()
-        Script = New Global.MyScript.MyScript()
+        Runner.Load(GetType(Global.MyScript.MyScript).Assembly.Location)
+        Script = Host.Scripts.OfType(Of Global.MyScript.MyScript)().Single()
         Phone = CType(GetType(Global.MyScript.MyScript).GetProperty("Mobile", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Script), MobilePhone.MobilePhone)
         AddHandler Phone.PhoneEvents, Sub(Kind As PhoneEventType, Sender As String, Message As String, Index As Integer) Events.Add(Kind.ToString() & " " & Sender & " " & Message & " " & Index)
     End Sub

@@ -10,7 +10,8 @@ Public Class MyScriptTests
 
     Public Sub New()
         Host.Reset()
-        Script = New Global.MyScript.MyScript()
+        Runner.Load(GetType(Global.MyScript.MyScript).Assembly.Location)
+        Script = Host.Scripts.OfType(Of Global.MyScript.MyScript)().Single()
     End Sub
 
     Private Shared Function Drawn() As List(Of String)
