@@ -22,21 +22,6 @@ Public Class MobilePhoneTests
         AddHandler Phone.Media.MediaEvent, Sub(Kind As MobilePhone.PhoneMedia.MediaEventType, Sender As String, Message As String) Events.Add(Kind.ToString() & " " & Sender & " " & Message)
     End Sub
 
-    Private Shared Sub Ticks(ByVal Count As Integer, Optional ByVal Wheel As Integer = 0, Optional ByVal Click As Integer = 0)
-        For I As Integer = 1 To Count
-            Host.Wheel = Wheel
-            If Click > 0 Then Host.Clicks.Add(Click)
-            Host.Tick()
-        Next
-    End Sub
-
-    ''' <summary>The texts drawn in one fresh tick.</summary>
-    Private Shared Function DrawnNow() As List(Of String)
-        Host.Calls.Clear()
-        Host.Tick()
-        Return Host.CallsOf("DISPLAY_TEXT_WITH_LITERAL_STRING").Select(Function(C) CStr(C.Arguments(3))).ToList()
-    End Function
-
     Private Shared Function Arguments(ByVal Name As String, ByVal Position As Integer) As List(Of String)
         Return Host.CallsOf(Name).Select(Function(C) Host.Format(C.Arguments(Position))).ToList()
     End Function

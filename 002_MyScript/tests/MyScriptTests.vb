@@ -27,21 +27,6 @@ Public Class MyScriptTests
         Events.Clear()
     End Sub
 
-    Private Shared Sub Ticks(ByVal Count As Integer, Optional ByVal Wheel As Integer = 0, Optional ByVal Click As Integer = 0)
-        For I As Integer = 1 To Count
-            Host.Wheel = Wheel
-            If Click > 0 Then Host.Clicks.Add(Click)
-            Host.Tick()
-        Next
-    End Sub
-
-    ''' <summary>The texts drawn in one fresh tick, on the handset and then on the screen.</summary>
-    Private Shared Function DrawnNow() As List(Of String)
-        Host.Calls.Clear()
-        Host.Tick()
-        Return Host.CallsOf("DISPLAY_TEXT_WITH_LITERAL_STRING").Select(Function(C) CStr(C.Arguments(3))).ToList()
-    End Function
-
     Private Shared Function Sounds(ByVal Name As String) As Integer
         Return Host.CallsOf("PLAY_SOUND_FROM_PED").Where(Function(C) CStr(C.Arguments(1)) = Name).Count()
     End Function

@@ -14,19 +14,13 @@ Public Class MyScriptTests
         Script = Host.Scripts.OfType(Of Global.MyScript.MyScript)().Single()
     End Sub
 
-    Private Shared Function Drawn() As List(Of String)
-        Return Host.CallsOf("DISPLAY_TEXT_WITH_LITERAL_STRING").Select(Function(C) CStr(C.Arguments(3))).ToList()
-    End Function
-
     <Fact>
     Public Sub F1OpensThePhoneWithTheMenuAndAClickShowsHeyy()
         Host.KeyDown(Keys.F1)
-        Host.Tick()
-        Assert.Equal({"MyMod", "Menu1", "Menu2", "Menu3"}, Drawn())
+        Assert.Equal({"MyMod", "Menu1", "Menu2", "Menu3"}, DrawnNow())
         Assert.Empty(Host.Texts)
 
-        Host.Clicks.Add(1)
-        Host.Tick()
+        Ticks(1, Click:=1)
         Assert.Equal({"Heyy"}, Host.Texts)
     End Sub
 
@@ -35,9 +29,7 @@ Public Class MyScriptTests
         Host.KeyDown(Keys.F1)
         Host.KeyDown(Keys.F12)
         Assert.Single(Host.CallsOf("DESTROY_MOBILE_PHONE"))
-        Host.Calls.Clear()
-        Host.Tick()
-        Assert.Empty(Drawn())
+        Assert.Empty(DrawnNow())
         Assert.Empty(Host.CallsOf("GET_MOBILE_PHONE_RENDER_ID"))
     End Sub
 
