@@ -121,7 +121,7 @@ Public Class Game
         IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "game"))
     Public Shared Property LocalPlayer As New Player
     Public Shared Property DefaultCamera As New Camera
-    Public Shared Property CurrentCamera As Camera = DefaultCamera
+    Public Shared ReadOnly Property CurrentCamera As Camera = DefaultCamera
 
     Public Shared Sub DisplayText(ByVal Text As String)
         Host.Texts.Add(Text)

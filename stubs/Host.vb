@@ -48,7 +48,6 @@ Namespace StandIn
             SoundStarts.Clear() : StoppedSounds.Clear() : Requested.Clear() : Dictionaries.Clear()
             Time = 0 : NextHandle = 0 : PhoneObject = Nothing
             ClearInput()
-            Game.CurrentCamera = Game.DefaultCamera
             Game.CurrentCamera.FOV = 0
         End Sub
 
