@@ -117,8 +117,8 @@ End Class
 
 Public Class Game
     ''' <summary>The setting GTA_INSTALL_FOLDER, else the stand-in game folder beside the program.</summary>
-    Public Shared Property InstallFolder As String = If(Environment.GetEnvironmentVariable("GTA_INSTALL_FOLDER"),
-        IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "game"))
+    Public Shared Property InstallFolder As String = IO.Path.GetFullPath(If(Environment.GetEnvironmentVariable("GTA_INSTALL_FOLDER"),
+        IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "game")))
     Public Shared Property LocalPlayer As New Player
     Public Shared Property DefaultCamera As New Camera
     Public Shared ReadOnly Property CurrentCamera As Camera = DefaultCamera
