@@ -29,6 +29,7 @@ Module Globals
             GTA.Native.Function.Call("STOP_SOUND", SoundID)
             GTA.Native.Function.Call("RELEASE_SOUND_ID", SoundID)
         Next
+        SoundPool.Clear()
 
         ' The stream, audio, radio and movie state is reset even when the pool is empty.
         GTA.Native.Function.Call("STOP_STREAM")

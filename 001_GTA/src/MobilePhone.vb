@@ -158,6 +158,7 @@ Public Class MobilePhone
     End Class
 
     Private MOBILE_CREATED = False
+    Private RESTORE_PENDING As Boolean = False
     Private PHONE_SUB_TASK_P As Integer = 0
     Private DRAW_WALLPAPER As Boolean = False
 
@@ -345,7 +346,7 @@ Public Class MobilePhone
         Sub New(ByVal mName As String, ByVal mChecked As Boolean, Optional ByVal mSubMenu As Collection(Of MenuItem) = Nothing, Optional ByVal mMessage As String = "")
             Name = mName
             Message = mMessage
-            [Checked] = False
+            [Checked] = mChecked
             ' SubMenu is never Nothing, which loopPhoneMain relies on when it reads SubMenu.Count.
             If mSubMenu Is Nothing Then mSubMenu = New Collection(Of MenuItem)
             SubMenu = mSubMenu
@@ -376,6 +377,7 @@ Public Class MobilePhone
     Public Sub Create()
         ' A second call while the phone exists does nothing.
         If MOBILE_CREATED Then Exit Sub
+        RESTORE_PENDING = False
         SelectedItem = 0
         SCREEN_OFFSET = 0.0F
 
@@ -414,9 +416,10 @@ Public Class MobilePhone
         If MOBILE_CREATED Then Destroy()
         Native.Function.Call("REQUEST_SCRIPT", "SPcellphone")
         Native.Function.Call("REQUEST_SCRIPT", "SPcellphoneMain")
-        ' The scripts are requested and checked in the same call. If they are not loaded yet,
-        ' nothing is started and this method has to be called again later.
+        ' Until both scripts have loaded, nothing is started and Main calls this again each tick.
+        RESTORE_PENDING = True
         If Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphoneMain") And Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphone") Then
+            RESTORE_PENDING = False
             Native.Function.Call("START_NEW_SCRIPT", "SPcellphone", 16888)
             Native.Function.Call("MARK_SCRIPT_AS_NO_LONGER_NEEDED", "SPcellphone")
             Native.Function.Call("START_NEW_SCRIPT", "SPcellphoneMain", 16888)
@@ -478,6 +481,8 @@ Public Class MobilePhone
                 ' PHONE_TEXTURES is Shared by every MobilePhone instance, so this release affects
                 ' them all.
                 PHONE_TEXTURES.Release()
+                Media.FAKE_DICTIONARY = 0
+                Media.FAKE_PHOTO = 0
             Case PhoneMedia.MediaEventType.SettingWallpaper
                 ' Only a positive texture id turns the wallpaper on. A failed load leaves
                 ' FAKE_PHOTO at 0, so nothing changes.
@@ -548,8 +553,10 @@ Public Class MobilePhone
     End Sub
     Public Sub ShowMainMenu()
         SelectedItem = 0
+        SCREEN_OFFSET = 0.0F
         PHONE_SUB_TASK = PhoneEventType.Idle
         MENU_LEVEL = 0
+        MenuList.Clear()
         HUD.setDisplayMenu(HUD.PHONE_MENU)
     End Sub
     Sub ShowMessages(Optional ByVal MenuToHoldMessages As Collection(Of MenuItem) = Nothing)
@@ -603,14 +610,16 @@ Public Class MobilePhone
         Dim SOUND_KEY_DIGIT As Integer = 0
 
         ' At most one digit tone plays per tick. The cursor advances only when KeyTone actually
-        ' played the tone, so each digit waits for the previous one. While digits remain, the ring
-        ' deadline keeps moving 10000 ahead on timer A.
+        ' played the tone, so each digit waits for the previous one; other characters are skipped.
+        ' While digits remain, the ring deadline keeps moving 10000 ahead on timer A.
         If Contacts.NUMBER_ARRAY.Count > Contacts.CALL_SUB_TASK Then
             If IsNumeric(Contacts.NUMBER_ARRAY(Contacts.CALL_SUB_TASK)) Then
                 If Media.KeyTone(Single.Parse(Contacts.NUMBER_ARRAY(Contacts.CALL_SUB_TASK))) Then
                     Contacts.CALL_SUB_TASK += 1
                     SOUND_KEY_DIGIT += 1
                 End If
+            Else
+                Contacts.CALL_SUB_TASK += 1
             End If
             RING_LOOP_TIME = getTimerA() + 10000
         Else
@@ -693,7 +702,7 @@ Public Class MobilePhone
             If isMouseJustPressed(1) Then
                 If HUD.DISPLAYING_MENU(SelectedItem).SubMenu.Count > 0 Then
                     HUD.DISPLAYING_MENU_P = HUD.DISPLAYING_MENU
-                    MenuList.Add(HUD.DISPLAYING_MENU_P)
+                    MenuList.Add(New Collection(Of MenuItem)(HUD.DISPLAYING_MENU.ToList()))
                     ' The event is raised before the display switches, so it reports the clicked
                     ' parent item's Name and Message.
                     sendEvents(PhoneEventType.Navigation, HUD.DISPLAYING_MENU, SelectedItem)
@@ -726,6 +735,8 @@ Public Class MobilePhone
                     sendEvents(PhoneEventType.Navigation, HUD.DISPLAYING_MENU, SelectedItem)
                 Else
                     sendEvents(PhoneEventType.Navigation, HUD.DISPLAYING_MENU, SelectedItem)
+                    HUD.setDisplayMenu(MenuList(MENU_LEVEL))
+                    SCREEN_OFFSET = 0.0F
                 End If
                 SelectedItem = 0
             End If
@@ -769,6 +780,7 @@ Public Class MobilePhone
     ''' is not handled twice in one tick.
     ''' </summary>
     Sub Main(Optional ByVal ProjectToAllScreens As Boolean = False, Optional PreventDoubleEvents As Boolean = True)
+        If RESTORE_PENDING Then RestoreDefaultMobile()
         If MOBILE_CREATED Then
             drawFakePhone(-1, False)
         End If
@@ -816,7 +828,7 @@ Public Class MobilePhone
             Case 2     'Images
                 If Media.FAKE_DICTIONARY > 0 And Media.FAKE_PHOTO > 0 Then
                     If Not PreventEvents Then loopPhoneMain()
-                    loopImageViewer()
+                    If Not PreventEvents Then loopImageViewer()
                     Dim CoordInTexture = getTextureCoordFromGameCoord(New Vector2(Game.LocalPlayer.Character.Position.X, Game.LocalPlayer.Character.Position.Y))
                     ' On the handset the photo is drawn at half height, scaled by PHOTO_ZOOM.
                     If RenderID > 0 Then
@@ -837,9 +849,9 @@ Public Class MobilePhone
                     Native.Function.Call("DRAW_SPRITE_FRONT_BUFF", 0.5, 0.5, 1.0, 0.5, 0.0, 255, 255, 255, 255)
                     draw_fakePhoneMenu()
                 End If
-                watchCellCamCommands()
+                If Not PreventEvents Then watchCellCamCommands()
             Case PhoneEventType.Keyboard
-                loopKeyboard()
+                If Not PreventEvents Then loopKeyboard()
                 Native.Function.Call("DRAW_RECT", 0.5, 0.5, 1.0, 1.0, HUD.HUD_BACKGROUND.Red, HUD.HUD_BACKGROUND.Green, HUD.HUD_BACKGROUND.Blue, HUD.HUD_BACKGROUND.Alpha)
                 If DRAW_WALLPAPER And Media.FAKE_DICTIONARY > 0 And Media.FAKE_PHOTO > 0 Then
                     Native.Function.Call("DRAW_SPRITE", Media.FAKE_PHOTO, 0.5, 0.5, 1.0 * PHOTO_ZOOM, 1.0 * PHOTO_ZOOM, 0, 255, 255, 255, 255)
@@ -864,8 +876,8 @@ Public Class MobilePhone
                 If Not PreventEvents Then drawTimer(Media.MOVIE_DURATION)
                 If Not PreventEvents Then draw_fakePhoneMenu()
             Case 6
-                loopPhoneMain()
-                If PHONE_NUMBER.Length > 0 Then loopCallNumber(PHONE_NUMBER)
+                If Not PreventEvents Then loopPhoneMain()
+                If Not PreventEvents And PHONE_NUMBER.Length > 0 Then loopCallNumber(PHONE_NUMBER)
                 draw_fakePhoneMenu()
         End Select
         FADEINTO = -1
@@ -873,14 +885,16 @@ Public Class MobilePhone
         Native.Function.Call("SET_TEXT_RENDER_ID", 0)
     End Sub
     Private Sub drawTimer(ByVal tMr As Integer)
-        ' The remaining time is the end time minus timer A. At zero or below, the host is told the
-        ' movie ended and, if another title exists, which index to advance to. The wheel moves the
-        ' index by one, clamped to 0 and the last title, and raises "advance" even at the ends.
+        ' The remaining time is the end time minus timer A. At zero or below, the host is told once
+        ' that the movie ended and, if another title exists, which index to advance to. The wheel
+        ' moves the index by one, clamped to 0 and the last title, and raises "advance" even at the
+        ' ends.
         Dim t As String = tMr - getTimerA()
         If t <= 0 Then
             RaiseEvent PhoneEvents(PhoneEventType.TV, "playlist", "movieend", TV_PLAYLIST_INDEX)
             TV_PLAYLIST_INDEX += 1
             If TV_PLAYLIST_INDEX < XML_String.Count Then RaiseEvent PhoneEvents(PhoneEventType.TV, "playlist", "advance", TV_PLAYLIST_INDEX)
+            Media.MOVIE_DURATION = Integer.MaxValue
         End If
         If getMouseWheel() > 0 Then
             TV_PLAYLIST_INDEX += 1
@@ -899,7 +913,7 @@ Public Class MobilePhone
         For Each menu_t As MenuItem In HUD.DISPLAYING_MENU
             If count = SelectedItem Then
                 If HUD.HUD_TEXT_BACKGROUND Then Native.Function.Call("SET_TEXT_BACKGROUND", True)
-                Native.Function.Call("SET_TEXT_COLOUR", 0, HUD.HUD_FOREGROUND.Red, HUD.HUD_FOREGROUND.Green, HUD.HUD_FOREGROUND.Blue, HUD.HUD_FOREGROUND.Alpha)
+                Native.Function.Call("SET_TEXT_COLOUR", HUD.HUD_FOREGROUND.Red, HUD.HUD_FOREGROUND.Green, HUD.HUD_FOREGROUND.Blue, HUD.HUD_FOREGROUND.Alpha)
                 Native.Function.Call("SET_TEXT_SCALE", 1.7, 1.7)
                 Native.Function.Call("SET_TEXT_DROPSHADOW", 1, 45, 45, 45, 255)
             Else

@@ -9,7 +9,6 @@ Public Class Textures
     ''' </summary>
     Public Function LoadDictionary(TextureDictionaryName As String) As Integer
         Dim DictionaryID As Integer = 0
-        Native.Function.Call("LOAD_TXD", TextureDictionaryName)
         DictionaryID = Native.Function.Call(Of Integer)("LOAD_TXD", TextureDictionaryName)
         If DictionaryID > 0 Then
             LoadedDictionaries.Add(DictionaryID)

@@ -29,8 +29,8 @@ Module XML
                             XML_String.Add(xnn.FirstChild.Value)
                         End If
                     Else
-                        ' Otherwise the first attribute is kept if numeric.
-                        If IsNumeric(xnn.Attributes(0).Value) Then
+                        ' Otherwise the first attribute, if any, is kept if numeric.
+                        If xnn.Attributes IsNot Nothing AndAlso xnn.Attributes.Count > 0 AndAlso IsNumeric(xnn.Attributes(0).Value) Then
                             XML_Single.Add(CType(xnn.Attributes(0).Value, Single))
                         End If
                     End If

@@ -17,6 +17,7 @@ Public Class MobilePhoneTests
             Index = Phone.HUD.addMenuItem(Menu, Name, Name.ToLower())
         Next
         Phone.HUD.addSubMenuItem(Menu(Index), "Ringtone", "ring")
+        Phone.HUD.addSubMenuItem(Menu(Index).SubMenu(0), "Volume", "volume")
         Phone.HUD.setMainMenu(Menu)
         AddHandler Phone.PhoneEvents, Sub(Kind As MobilePhone.PhoneEventType, Sender As String, Message As String, ItemIndex As Integer) Events.Add(Kind.ToString() & " " & Sender & " " & Message & " " & ItemIndex)
         AddHandler Phone.Media.MediaEvent, Sub(Kind As MobilePhone.PhoneMedia.MediaEventType, Sender As String, Message As String) Events.Add(Kind.ToString() & " " & Sender & " " & Message)
@@ -46,6 +47,10 @@ Public Class MobilePhoneTests
         Ticks(1, Click:=1)
         Assert.Equal({"Navigation Settings settings 6"}, Events)
         Assert.Equal({"Ringtone"}, DrawnNow())
+        Ticks(1, Click:=1)
+        Assert.Equal({"Volume"}, DrawnNow())
+        Ticks(1, Click:=2)
+        Assert.Equal({"Ringtone"}, DrawnNow())
         Ticks(1, Click:=2)
         Assert.Equal(Items, DrawnNow())
     End Sub
@@ -65,12 +70,14 @@ Public Class MobilePhoneTests
     <Fact>
     Public Sub CallNumberDialsEachDigitThenTheCallEnds()
         Phone.Create()
-        Phone.Contacts.CallNumber("555HELP")
-        Assert.Equal({"555HELP"}, DrawnNow())
+        Phone.OutputToAllScreens = True
+        Phone.Contacts.CallNumber("555-HELP")
+        Assert.Equal({"555-HELP", "555-HELP"}, DrawnNow())
+        Ticks(1, Click:=1)
         Ticks(300)
         Assert.Equal({"5", "5", "5", "4", "3", "5", "7"}, Host.CallsOf("SET_VARIABLE_ON_SOUND").Where(Function(C) CStr(C.Arguments(1)) = "Number").Select(Function(C) Host.Format(C.Arguments(2))))
         Assert.Contains("""CALLING_CELL_RING""", Arguments("PLAY_SOUND_FROM_PED", 1))
-        Assert.Equal("Calls end 555HELP 0", Events.Last())
+        Assert.Equal({"Navigation 555-HELP  0", "Calls end 555-HELP 0"}, Events)
     End Sub
 
     Private Shared Function CameraActivations() As IEnumerable(Of String)
@@ -137,6 +144,7 @@ Public Class MobilePhoneTests
         Assert.Equal({Host.Format(Photo)}, Arguments("RELEASE_TEXTURE", 0))
         Assert.Single(Host.CallsOf("REMOVE_TXD"))
         Phone.ShowMainMenu()
+        Phone.ShowPhoto()
         DrawnNow()
         Assert.Empty(Host.CallsOf("DRAW_SPRITE"))
 
@@ -147,6 +155,7 @@ Public Class MobilePhoneTests
     <Fact>
     Public Sub ReplyTypesWithSpaceBackspaceAndEnter()
         Phone.Create()
+        Phone.OutputToAllScreens = True
         Phone.Reply()
         For Each Key As Integer In {AscW("H"c), AscW("I"c), 32}
             Host.AsciiKeys.Add(Key)
@@ -164,12 +173,14 @@ Public Class MobilePhoneTests
     <Fact>
     Public Sub HideAndUnHide()
         Phone.Create()
+        Ticks(6, Wheel:=1)
         Phone.Hide()
         Assert.Equal({"1"}, Arguments("SCRIPT_IS_MOVING_MOBILE_PHONE_OFFSCREEN", 0))
         Assert.Empty(DrawnNow())
         Phone.UnHide()
         Assert.Equal({"0"}, Arguments("SCRIPT_IS_MOVING_MOBILE_PHONE_OFFSCREEN", 0))
         Assert.Equal(Items, DrawnNow())
+        Assert.Equal(0.05, CDbl(Host.CallsOf("DISPLAY_TEXT_WITH_LITERAL_STRING")(0).Arguments(1)), 5)
     End Sub
 
     <Fact>
@@ -181,7 +192,10 @@ Public Class MobilePhoneTests
         Assert.Empty(DrawnNow())
         Assert.Empty(Host.CallsOf("GET_MOBILE_PHONE_RENDER_ID"))
 
+        Host.Answers("HAS_SCRIPT_LOADED") = False
         Phone.RestoreDefaultMobile()
+        Host.Answers.Remove("HAS_SCRIPT_LOADED")
+        Ticks(1)
         Assert.Equal({"""SPcellphone""", """SPcellphoneMain"""}, Arguments("START_NEW_SCRIPT", 0))
         Phone.DisableDefaultMobile()
         Assert.Equal({"""spcellphonemain""", """spcellphone"""}, Arguments("TERMINATE_ALL_SCRIPTS_WITH_THIS_NAME", 0))

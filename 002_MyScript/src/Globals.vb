@@ -64,6 +64,7 @@ Module Globals
             [Function].Call("STOP_SOUND", soundId)
             [Function].Call("RELEASE_SOUND_ID", soundId)
         Next
+        SoundPool.Clear()
         Call [Function].Call("STOP_STREAM")
         Call [Function].Call("UNREGISTER_SCRIPT_WITH_AUDIO")
         Call [Function].Call("MUTE_POSITIONED_RADIO", 0)

@@ -73,6 +73,8 @@ Public Class MobilePhone
                 ' PHONE_TEXTURES is Shared, so the release affects all MobilePhone instances.
                 Me.DRAW_WALLPAPER = False
                 PHONE_TEXTURES.Release()
+                Me.Media.FAKE_DICTIONARY = 0
+                Me.Media.FAKE_PHOTO = 0
                 RaiseEvent PhoneEvents(PhoneEventType.TV, Sender, Message, 0)
             Case PhoneMedia.MediaEventType.SettingWallpaper
                 ' Message carries FAKE_PHOTO, and only a positive handle turns the wallpaper on. A
@@ -388,11 +390,11 @@ Public Class MobilePhone
                     ElseIf Asc(item) >= 77 And Asc(item) <= 79 Then
                         'M,N,O => 6
                         holdarray.SetValue(Char.Parse("6"), Arrayindex)
-                    ElseIf Asc(item) >= 80 And Asc(item) <= 82 Then
-                        'P,Q,R => 7
+                    ElseIf Asc(item) >= 80 And Asc(item) <= 83 Then
+                        'P,Q,R,S => 7
                         holdarray.SetValue(Char.Parse("7"), Arrayindex)
-                    ElseIf Asc(item) >= 83 And Asc(item) <= 86 Then
-                        'S,T,U,V => 8
+                    ElseIf Asc(item) >= 84 And Asc(item) <= 86 Then
+                        'T,U,V => 8
                         holdarray.SetValue(Char.Parse("8"), Arrayindex)
                     ElseIf Asc(item) >= 87 And Asc(item) <= 89 Then
                         'W,X,Y => 9
@@ -486,7 +488,7 @@ Public Class MobilePhone
     Public Sub Create(Optional ByVal PhoneModelHash As Int32 = -39973879)
         ' Create runs once, until Destroy clears MOBILE_CREATED.
         If MOBILE_CREATED = True Then Exit Sub
-
+        Me.RESTORE_PENDING = False
 
         Me.SelectedItem = 0
         Me.SCREEN_OFFSET = 0.0F
@@ -545,9 +547,11 @@ Public Class MobilePhone
         PHONE_SUB_TASK = PhoneSubTask.DRAW_OFF
         Native.Function.Call("REQUEST_SCRIPT", "SPcellphone")
         Native.Function.Call("REQUEST_SCRIPT", "SPcellphoneMain")
-        ' The scripts are started only if both are loaded at this point. Otherwise nothing starts,
-        ' and TurnedOff "default" is still raised.
+        ' The scripts are started only once both are loaded. Until then nothing starts, Main
+        ' calls this again each frame, and TurnedOff "default" is raised on every call.
+        Me.RESTORE_PENDING = True
         If Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphoneMain") = True And Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphone") = True Then
+            Me.RESTORE_PENDING = False
             Native.Function.Call("START_NEW_SCRIPT", "SPcellphone", 16888)
             Native.Function.Call("MARK_SCRIPT_AS_NO_LONGER_NEEDED", "SPcellphone")
             Native.Function.Call("START_NEW_SCRIPT", "SPcellphoneMain", 16888)
@@ -557,6 +561,7 @@ Public Class MobilePhone
     End Sub
 
     Private MOBILE_CREATED As Boolean = False
+    Private RESTORE_PENDING As Boolean = False
     Private KEYBOARD_ON As Boolean = False
     Private ENABLED As Boolean = False
 
@@ -586,7 +591,7 @@ Public Class MobilePhone
         Public Sub New(ByVal mName As String, ByVal mChecked As Boolean, Optional mSubMenu As Collection(Of MenuItem) = Nothing, Optional mMessage As String = "")
             Name = mName
             Message = mMessage
-            Checked = False
+            Checked = mChecked
             If mSubMenu Is Nothing Then
                 mSubMenu = New Collection(Of MenuItem)()
             End If
@@ -718,7 +723,8 @@ Public Class MobilePhone
 
         Dim KeyPressed As Int32 = 0
         ' At most one character is dialled per frame. CALL_SUB_TASK only advances once KeyTone
-        ' actually starts a tone, so each digit waits for the previous tone to finish.
+        ' actually starts a tone, so each digit waits for the previous tone to finish. Any other
+        ' character is skipped.
         If Me.Contacts.NUMBER_ARRAY.Count > Me.Contacts.CALL_SUB_TASK Then
             If IsNumeric(Me.Contacts.NUMBER_ARRAY(Me.Contacts.CALL_SUB_TASK)) Then
                 If Me.Media.KeyTone(Single.Parse(Me.Contacts.NUMBER_ARRAY(Me.Contacts.CALL_SUB_TASK))) = True Then
@@ -726,6 +732,8 @@ Public Class MobilePhone
                     KeyPressed += 1
 
                 End If
+            Else
+                Me.Contacts.CALL_SUB_TASK += 1
             End If
 
             ' Each dialling step pushes the deadline 10000 timer units ahead. After the last
@@ -888,7 +896,7 @@ Public Class MobilePhone
                     Me.SMS_REPLY = Me.SMS_REPLY.Remove(Me.SMS_REPLY.Length - 1)
                 End If
 
-                Me.MSG_BUFFER = Me.SMS_REPLY
+                Me.MSG_BUFFER = Split(Me.SMS_REPLY, "~n~").Last().Replace(" ", "")
             Else
                 If Me.MSG_BUFFER.Length > 0 Then
                     Me.MSG_BUFFER = Me.MSG_BUFFER.Remove(Me.MSG_BUFFER.Length - 1)
@@ -941,6 +949,7 @@ Public Class MobilePhone
     ''' handling input again. OverridePhoneState draws even if Create has not run.
     ''' </summary>
     Public Sub Main(Optional ByVal ProjectToAllScreens As Boolean = False, Optional PreventDoubleEvents As Boolean = True, Optional OverridePhoneState As Boolean = False)
+        If Me.RESTORE_PENDING = True Then RestoreDefaultMobile()
         If OverridePhoneState = True Then
 
             drawFakePhone(-1, False)
@@ -1100,7 +1109,7 @@ Public Class MobilePhone
 
 
         'Make "Selected item" always less then Menu Count
-        If Me.SelectedItem > Me.HUD.DISPLAYING_MENU.Count And Me.HUD.DISPLAYING_MENU.Count > 0 Then
+        If Me.SelectedItem >= Me.HUD.DISPLAYING_MENU.Count And Me.HUD.DISPLAYING_MENU.Count > 0 Then
             Me.SelectedItem = Me.HUD.DISPLAYING_MENU.Count - 1
         End If
 
@@ -1145,7 +1154,9 @@ Public Class MobilePhone
                         loopPhoneMain()
                     End If
 
-                    loopImageViewer()
+                    If PreventEvents = False Then
+                        loopImageViewer()
+                    End If
 
                     ' On the phone's render target the sprite is drawn at half height. Render
                     ' target 0 is not positive, so the mirrored copy is drawn full size.
@@ -1175,7 +1186,9 @@ Public Class MobilePhone
                 End If
 
 
-                watchCellCamCommands()
+                If PreventEvents = False Then
+                    watchCellCamCommands()
+                End If
                 '##############################################################################.DRAW_KEYBOARD
             Case PhoneSubTask.DRAW_KEYBOARD
                 If PreventEvents = False Then
@@ -1255,16 +1268,15 @@ Public Class MobilePhone
 
         Dim rd As String = (tMr - getTimerA())
 
-        ' Once the deadline has passed, this stays true on every frame. "movieend" and "advance"
-        ' therefore repeat until a new movie is loaded and MOVIE_DURATION moves forward, and
-        ' TV_PLAYLIST_INDEX keeps growing, even past the last entry.
+        ' Once the deadline has passed, "movieend" and "advance" are raised once: MOVIE_DURATION is
+        ' then moved out of reach until a new movie is loaded.
         If (tMr - getTimerA()) <= 0 Then
             RaiseEvent PhoneEvents(PhoneEventType.TV, "playlist", "movieend", TV_PLAYLIST_INDEX)
             TV_PLAYLIST_INDEX += 1
             If TV_PLAYLIST_INDEX < XML.XML_String.Count Then
                 RaiseEvent PhoneEvents(PhoneEventType.TV, "playlist", "advance", TV_PLAYLIST_INDEX)
             End If
-
+            Me.Media.MOVIE_DURATION = Single.MaxValue
 
         End If
         If getMouseWheel() > 0 Then
@@ -1300,7 +1312,7 @@ Public Class MobilePhone
                 If HUD.HUD_TEXT_BACKGROUND = True Then
                     Native.Function.Call("SET_TEXT_BACKGROUND", True)
                 End If
-                Native.Function.Call("SET_TEXT_COLOUR", 0, HUD.HUD_FOREGROUND.Red, HUD.HUD_FOREGROUND.Green, HUD.HUD_FOREGROUND.Blue, HUD.HUD_FOREGROUND.Alpha)
+                Native.Function.Call("SET_TEXT_COLOUR", HUD.HUD_FOREGROUND.Red, HUD.HUD_FOREGROUND.Green, HUD.HUD_FOREGROUND.Blue, HUD.HUD_FOREGROUND.Alpha)
                 Native.Function.Call("SET_TEXT_SCALE", HUD.HUD_TEXT_SIZE_ZOOM, HUD.HUD_TEXT_SIZE_ZOOM)
                 Native.Function.Call("SET_TEXT_DROPSHADOW", 1, 45, 45, 45, 255)
             Else

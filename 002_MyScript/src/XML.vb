@@ -31,13 +31,13 @@ Module XML
                 Else
                 End If
                 ' A node with exactly one child named VideoFileName adds a name. Any other node
-                ' adds its first numeric attribute as a duration. The two lists fill
+                ' with attributes adds its first numeric attribute as a duration. The two lists fill
                 ' independently.
                 For Each item3 As XmlNode In item2.ChildNodes
                     If item3.ChildNodes.Count = 1 Then
                         If item3.Name = "VideoFileName" Then MovieFileNames.Add(item3.FirstChild.Value)
                     Else
-                        If IsNumeric(item3.Attributes(0).Value) Then MovieDurations.Add(Single.Parse(item3.Attributes(0).Value))
+                        If item3.Attributes IsNot Nothing AndAlso item3.Attributes.Count > 0 AndAlso IsNumeric(item3.Attributes(0).Value) Then MovieDurations.Add(Single.Parse(item3.Attributes(0).Value))
                     End If
                 Next
 

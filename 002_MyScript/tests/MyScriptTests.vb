@@ -74,10 +74,15 @@ Public Class MyScriptTests
         Ticks(1, Click:=1)
         Ticks(1, Click:=1)
         Ticks(400)
-        Dim Digits = Host.CallsOf("SET_VARIABLE_ON_SOUND").Where(Function(C) CStr(C.Arguments(1)) = "Number").Select(Function(C) CInt(C.Arguments(2)))
-        Assert.Equal({4, 2, 0, 1, 2, 8, 9, 3, 9, 1}, Digits)
         Assert.True(Sounds("CALLING_CELL_RING") > 0)
         Assert.Equal("Calls end 4201289391 0", Events.Last())
+
+        ' S is on the 7 key, and a character that is no digit is skipped.
+        Phone.Contacts.CallNumber("PQRS-1")
+        Ticks(300)
+        Dim Digits = Host.CallsOf("SET_VARIABLE_ON_SOUND").Where(Function(C) CStr(C.Arguments(1)) = "Number").Select(Function(C) CInt(C.Arguments(2)))
+        Assert.Equal({4, 2, 0, 1, 2, 8, 9, 3, 9, 1, 7, 7, 7, 7, 1}, Digits)
+        Assert.Equal("Calls end PQRS-1 0", Events.Last())
     End Sub
 
     <Fact>
@@ -97,7 +102,11 @@ Public Class MyScriptTests
         Host.KeyDown(Keys.F12)
         Assert.Single(Host.CallsOf("DESTROY_MOBILE_PHONE"))
         Assert.Empty(DrawnNow())
+        ' The game's phone scripts take more than a frame to load.
+        Host.Answers("HAS_SCRIPT_LOADED") = False
         Host.KeyDown(Keys.End)
+        Host.Answers.Remove("HAS_SCRIPT_LOADED")
+        Host.Tick()
         Assert.Equal({"SPcellphone", "SPcellphoneMain"}, Host.CallsOf("START_NEW_SCRIPT").Select(Function(C) CStr(C.Arguments(0))))
     End Sub
 

@@ -21,8 +21,7 @@ Namespace MobilePhone
         Public Sub New(ByVal mName As String, ByVal mChecked As Boolean, Optional ByVal mSubMenu As Collection(Of MenuItem) = Nothing, Optional ByVal mMessage As String = "")                    '菜单项的构造函数
             Name = mName           '默认
             Message = mMessage
-            ' Checked always starts False here, whatever mChecked is passed.
-            Checked = False     '默认改变菜单锁定状态
+            Checked = mChecked     '默认改变菜单锁定状态
             ' When no submenu is given, the empty default collection stays, so SubMenu is not
             ' Nothing after construction.
             If mSubMenu IsNot Nothing Then
@@ -40,6 +39,7 @@ Namespace MobilePhone
             Y = ImageY
             Width = ImageWidth
             Height = ImageHeight
+            Message = mMessage
             If mSubMenu IsNot Nothing Then
                 SubMenu = mSubMenu
             End If

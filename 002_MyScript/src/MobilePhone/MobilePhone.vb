@@ -16,6 +16,7 @@ Namespace MobilePhone
         Private OUT_NUMBER As String = ""
         Private IN_NUMBER As String = ""
         Private MOBILE_CREATED As Boolean = False
+        Private RESTORE_PENDING As Boolean = False
 
         Private KEYBOARD_ON As Boolean = False
 
@@ -118,6 +119,7 @@ Namespace MobilePhone
             If MOBILE_CREATED = True Then
                 UnHide()
             Else
+                RESTORE_PENDING = False
                 SelectedItem = 0
                 SCREEN_OFFSET = 0
                 If PhoneModelHash <> -39973879 Then
@@ -208,10 +210,12 @@ Namespace MobilePhone
 
             Native.Function.Call("REQUEST_SCRIPT", "SPcellphone")
             Native.Function.Call("REQUEST_SCRIPT", "SPcellphoneMain")
-            ' Both scripts must have finished loading within this same call. If not, neither is
-            ' started, and the TurnedOff event is still raised.
+            ' Until both scripts have loaded, neither is started and Main calls this again each
+            ' frame. The TurnedOff event is raised on every call.
+            RESTORE_PENDING = True
             If Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphoneMain") And _
                     Native.Function.Call(Of Boolean)("HAS_SCRIPT_LOADED", "SPcellphone") Then
+                RESTORE_PENDING = False
                 Native.Function.Call("START_NEW_SCRIPT", "SPcellphone", 16888)
                 Native.Function.Call("MARK_SCRIPT_AS_NO_LONGER_NEEDED", "SPcellphone")
                 Native.Function.Call("START_NEW_SCRIPT", "SPcellphoneMain", 16888)
@@ -420,6 +424,7 @@ Namespace MobilePhone
         ''' <remarks></remarks>
         Public Sub Main(Optional ByVal ProjectToAllScreens As Boolean = False, Optional ByVal PreventDoubleEvents As Boolean = True, _
                         Optional ByVal OverridePhoneState As Boolean = False, Optional ByVal BroadcastToGameScreen As Boolean = False)
+            If RESTORE_PENDING Then RestoreDefaultMobile()
             If OverridePhoneState Then
                 drawFakePhone(-1, BroadcastToGameScreen:=BroadcastToGameScreen)
                 ' The second pass draws to render target 0 with events suppressed, so input is
@@ -463,6 +468,7 @@ Namespace MobilePhone
             ' indexes restart at 0 afterwards.
             Dim Index As Integer = RING_TONES.Count
             RING_TONES.Add(AudioName)
+            If SetAsDefault Then DefaultRingTone = AudioName
             Return Index
         End Function
 
@@ -540,13 +546,16 @@ Namespace MobilePhone
         Private Sub loopCallNumber(ByVal Number As String)
             Dim i As Integer = 0
             ' Each key tone plays one digit. CALL_SUB_TASK moves on only when KeyTone reports
-            ' True, so a digit is retried on later frames until its tone is accepted.
+            ' True, so a digit is retried on later frames until its tone is accepted. Any other
+            ' character is skipped.
             If Contacts.NUMBER_ARRAY.Count > Contacts.CALL_SUB_TASK Then
                 If IsNumeric(Contacts.NUMBER_ARRAY(Contacts.CALL_SUB_TASK)) Then
                     If Media.KeyTone(Single.Parse(Contacts.NUMBER_ARRAY(Contacts.CALL_SUB_TASK)), False) = True Then
                         Contacts.CALL_SUB_TASK += 1
                         i += 1
                     End If
+                Else
+                    Contacts.CALL_SUB_TASK += 1
                 End If
                 ' This is pushed 10 s ahead on every frame while digits remain. After the last
                 ' digit, the calling tone therefore repeats for 10 s before the call ends.
@@ -677,11 +686,11 @@ Namespace MobilePhone
                 Dim cLength As Integer = SMS_REPLY.LastIndexOf("~n~")
                 ' When the reply ends in a line break, the token and the letter before it are
                 ' removed together. One press then undoes the wrap: "ABCDEFGHIJKL~n~" becomes
-                ' "ABCDEFGHIJK".
+                ' "ABCDEFGHIJK", and the letters of that line count again towards the next break.
                 If cLength > -1 And cLength = SMS_REPLY.Length - 3 Then
                     SMS_REPLY = SMS_REPLY.Remove(SMS_REPLY.Length - 3)
                     If SMS_REPLY.Length > 0 Then SMS_REPLY = SMS_REPLY.Remove(SMS_REPLY.Length - 1)
-                    Me.MSG_BUFFER = SMS_REPLY
+                    Me.MSG_BUFFER = Split(SMS_REPLY, "~n~").Last().Replace(" ", "")
                 Else
                     If MSG_BUFFER.Length > 0 Then MSG_BUFFER = MSG_BUFFER.Remove(MSG_BUFFER.Length - 1)
                     SMS_REPLY = SMS_REPLY.Remove(SMS_REPLY.Length - 1)
@@ -750,7 +759,7 @@ Namespace MobilePhone
 
             If BroadcastToGameScreen = False Then Native.Function.Call("SET_TEXT_RENDER_ID", TEXTURE_DICTIONARY)
 
-            If SelectedItem > HUD.getDisplayMenu.Count And HUD.getDisplayMenu.Count > 0 Then
+            If SelectedItem >= HUD.getDisplayMenu.Count And HUD.getDisplayMenu.Count > 0 Then
                 SelectedItem = HUD.getDisplayMenu.Count - 1
             End If
 
@@ -780,7 +789,7 @@ Namespace MobilePhone
                     clearScreen(TEXTURE_DICTIONARY)
                     If Media.FAKE_DICTIONARY > 0 And Media.FAKE_PHOTO > 0 Then
                         If PreventEvents = False Then loopPhoneMain()
-                        loopImageViewer()
+                        If PreventEvents = False Then loopImageViewer()
                         ' On a nonzero render target the photo is drawn at half height. The camera
                         ' branch below makes the same split by testing for 0.
                         If TEXTURE_DICTIONARY > 0 Then
@@ -793,7 +802,7 @@ Namespace MobilePhone
                     End If
                 Case PhoneSubTask.DRAW_CAMERA
                     clearScreen(TEXTURE_DICTIONARY)
-                    watchCellCamCommands()
+                    If PreventEvents = False Then watchCellCamCommands()
                     If PreventEvents = False Then loopPhoneMain()
 
                     If TEXTURE_DICTIONARY = 0 Then
@@ -884,15 +893,16 @@ Namespace MobilePhone
 
         Private Sub drawTimer(ByVal tMr As Single)
 
-            ' tMr is the movie's end time on timer A. Until Media.MOVIE_DURATION is moved past the
-            ' timer, "movieend" fires again on every frame. "advance" fires only while the next
-            ' index is still within XML.MovieFileNames.
+            ' tMr is the movie's end time on timer A. "movieend" fires once, as the end time is then
+            ' moved out of reach. "advance" fires only while the next index is still within
+            ' XML.MovieFileNames.
             If tMr - getTimerA() <= 0 Then
                 RaiseEvent PhoneEvents(PhoneEventType.TV, "playlist", "movieend", Media.TV_PLAYLIST_INDEX)
                 Media.TV_PLAYLIST_INDEX += 1
                 If Media.TV_PLAYLIST_INDEX < XML.MovieFileNames.Count Then
                     RaiseEvent PhoneEvents(PhoneEventType.TV, "playlist", "advance", Media.TV_PLAYLIST_INDEX)
                 End If
+                Media.MOVIE_DURATION = Single.MaxValue
             End If
 
             If getMouseWheel() > 0 Then
@@ -915,7 +925,7 @@ Namespace MobilePhone
             Dim FONT_TEMP As Integer = HUD.getFont
             Dim MenuTop As Double = HUD.getMenuOffsetTop
             If PHONE_SUB_TASK = PhoneSubTask.DRAW_MENU Then
-                Native.Function.Call("DRAW_RECT", 0.5, 0.5, 1.0, 1.0, HUD.getForegroundColor.Red, HUD.getBackgroundColor.Green, HUD.getBackgroundColor.Blue, HUD.getBackgroundColor.Alpha)
+                Native.Function.Call("DRAW_RECT", 0.5, 0.5, 1.0, 1.0, HUD.getBackgroundColor.Red, HUD.getBackgroundColor.Green, HUD.getBackgroundColor.Blue, HUD.getBackgroundColor.Alpha)
             End If
 
             If Me.DRAW_WALLPAPER And Media.FAKE_DICTIONARY > 0 And Media.FAKE_PHOTO > 0 Then

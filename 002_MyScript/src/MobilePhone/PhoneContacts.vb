@@ -111,9 +111,9 @@ Namespace MobilePhone
                         arr(i) = "5"
                     ElseIf Asc(c) >= Asc("M") And Asc(c) <= Asc("O") Then '包含M,N,O
                         arr(i) = "6"
-                    ElseIf Asc(c) >= Asc("P") And Asc(c) <= Asc("R") Then '包含P,Q,R
+                    ElseIf Asc(c) >= Asc("P") And Asc(c) <= Asc("S") Then '包含P,Q,R,S
                         arr(i) = "7"
-                    ElseIf Asc(c) >= Asc("S") And Asc(c) <= Asc("V") Then '包含S,T,U,V
+                    ElseIf Asc(c) >= Asc("T") And Asc(c) <= Asc("V") Then '包含T,U,V
                         arr(i) = "8"
                     ElseIf Asc(c) >= Asc("W") And Asc(c) <= Asc("Y") Then '包含W,X,Y
                         arr(i) = "9"

@@ -9,7 +9,7 @@ Public Class PhoneHUD
     'external variables
     Private Property HUD_BACKGROUND As New MobileHUDColor(0, 0, 0, 255)
     Private Property HUD_FOREGROUND As New MobileHUDColor(255, 255, 255, 255)
-    Private Property HUD_SELECTED_FOREGROUND As New MobileHUDColor(0, 0, 0, 255)
+    Private Property HUD_SELECTED_FOREGROUND As New MobileHUDColor(255, 255, 255, 255)
     Private Property HUD_SELECTED_BACKGROUND_COLOR As New MobileHUDColor(0, 0, 0, 255)
     Private Property HUD_TEXT_BACKGROUND As Boolean = True
     Private Property HUD_TEXT_SIZE_NORMAL As Double = 0.5
@@ -40,15 +40,15 @@ Public Class PhoneHUD
         Return MenuItem
     End Function
     ''' <summary>
-    ''' Returns -1 whether or not the item was added. The item is appended to the end of
-    ''' Menu.SubMenu.
+    ''' Returns the new item's index in Menu.SubMenu, or -1 when Menu is Nothing. The item is
+    ''' appended to the end of Menu.SubMenu.
     ''' </summary>
     Public Function addSubMenuItem(ByVal Menu As MenuItem, ByVal Name As String, Optional Message As String = "") As Integer
         ' This function attempts to add a submenu based on it's name. It can be used for applications
         ' It returns -1 if it fails to add the submenu due to it not selecting a valid MenuItem from the Displaying Menu
         If Menu Is Nothing Then Return -1
         Dim newMenuItem As New MenuItem(Name, False, New Collections.ObjectModel.Collection(Of MenuItem), Message)
-        Dim MenuItem As Integer = -1
+        Dim MenuItem As Integer = Menu.SubMenu.Count
        Menu.SubMenu.Add(newMenuItem)
         Return MenuItem
     End Function
