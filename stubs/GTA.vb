@@ -144,12 +144,6 @@ Namespace Native
             Value = NewValue
         End Sub
 
-        Public Shared Widening Operator CType(ByVal Value As Integer) As Pointer
-            Dim Result As New Pointer(GetType(Integer))
-            Result.Value = Value
-            Return Result
-        End Operator
-
         Public Overrides Function ToString() As String
             Return "&" & Host.Format(Value)
         End Function

@@ -19,14 +19,13 @@ Public Class Textures
     End Function
     Public Function LoadTexture(DictionaryID As Integer, TextureName As String) As Integer
         Dim TextureID As Integer = 0
-        Dim TID As New Native.Pointer(GetType(Integer))
+        Dim ID As Integer
         Try
-            TID = Native.Function.Call(Of Integer)("GET_TEXTURE", DictionaryID, TextureName)
+            ID = Native.Function.Call(Of Integer)("GET_TEXTURE", DictionaryID, TextureName)
         Catch ex As Exception
             ' -1 means the call threw; 0 means no texture.
             Return -1
         End Try
-        Dim ID As Integer = TID.Value
         If ID = 0 Then
             Return Nothing
         ElseIf ID > 0
@@ -37,15 +36,15 @@ Public Class Textures
         End If
     End Function
     Public Function LoadStreamedTXD(TXDName As String) As Boolean
-        Dim Failed As Boolean = False
+        Dim HasBeenLoaded As Boolean = False
         Native.Function.Call("REQUEST_STREAMED_TXD", TXDName)
 
         ' True only when the streamed set already reports as loaded.
         If Native.Function.Call(Of Boolean)("HAS_STREAMED_TXD_LOADED", TXDName) Then
-            Failed = True
+            HasBeenLoaded = True
         End If
 
-        Return Failed
+        Return HasBeenLoaded
     End Function
     Public Sub Release()
         ' Textures come from dictionaries, so they are released before the dictionaries are

@@ -31,8 +31,7 @@ Public Class Textures
 
         Dim TextureID As Integer = 0
 
-        Dim Dictionary As Integer
-        Dim Texture As New GTA.Native.Pointer(GetType(Integer))
+        Dim Texture As Integer
 
         Try
             Texture = GTA.Native.Function.Call(Of Integer)("GET_TEXTURE", DictionaryID, TextureName)
@@ -41,13 +40,11 @@ Public Class Textures
             Return -1
         End Try
 
-        Dictionary = Integer.Parse(Texture.Value)
-
-        If Dictionary = 0 Then
+        If Texture = 0 Then
             Return 0
-        ElseIf Dictionary > 0 Then
-            LoadedTextures.Add(Dictionary)
-            TextureID = Dictionary
+        ElseIf Texture > 0 Then
+            LoadedTextures.Add(Texture)
+            TextureID = Texture
         Else
 
         End If
