@@ -59,8 +59,7 @@ Module Globals
         ' The native writes the wheel offset into the pointer, and its own return value is
         ' ignored.
         GTA.Native.Function.Call(Of Integer)("GET_MOUSE_WHEEL", resultPointer)
-        Dim WheelOffset As Integer = resultPointer.Value
-        Return WheelOffset
+        Return resultPointer.Value
     End Function
 
     Public Function getMouseInput() As Vector2
@@ -68,8 +67,7 @@ Module Globals
         Dim resultPointerY As New GTA.Native.Pointer(GetType(Integer))
         GTA.Native.Function.Call("GET_MOUSE_INPUT", resultPointerX, resultPointerY)
         ' The integer X and Y are widened into the Vector2's floating-point components.
-        Dim Mouse As New Vector2(resultPointerX.Value, resultPointerY.Value)
-        Return Mouse
+        Return New Vector2(resultPointerX.Value, resultPointerY.Value)
     End Function
 
     Public Function isMouseJustPressed(ByVal ButtonID As Integer) As Boolean

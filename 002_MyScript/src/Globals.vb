@@ -19,7 +19,7 @@ Module Globals
     Function getPhoneRenderID() As Integer
         Dim id As New Pointer(GetType(Integer))
         [Function].Call("GET_MOBILE_PHONE_RENDER_ID", id)
-        Return Integer.Parse(id.Value)
+        Return id.Value
     End Function
 
     Public Sub ZoomCamToPhone(ByVal FOV As Single)
@@ -65,11 +65,11 @@ Module Globals
             [Function].Call("RELEASE_SOUND_ID", soundId)
         Next
         SoundPool.Clear()
-        Call [Function].Call("STOP_STREAM")
-        Call [Function].Call("UNREGISTER_SCRIPT_WITH_AUDIO")
-        Call [Function].Call("MUTE_POSITIONED_RADIO", 0)
-        Call [Function].Call("STOP_MOVIE")
-        Call [Function].Call("RELEASE_MOVIE")
+        [Function].Call("STOP_STREAM")
+        [Function].Call("UNREGISTER_SCRIPT_WITH_AUDIO")
+        [Function].Call("MUTE_POSITIONED_RADIO", 0)
+        [Function].Call("STOP_MOVIE")
+        [Function].Call("RELEASE_MOVIE")
     End Sub
 
     ''' <summary>
@@ -86,15 +86,15 @@ Module Globals
     End Function
 
     Public Function getMouseWheel() As Integer
-        Dim a As New Pointer(GetType(Integer))
-        [Function].Call(Of Integer)("GET_MOUSE_WHEEL", a)
-        Return Integer.Parse(a.Value)
+        Dim resultPointer As New Pointer(GetType(Integer))
+        [Function].Call(Of Integer)("GET_MOUSE_WHEEL", resultPointer)
+        Return resultPointer.Value
     End Function
     Public Function getMouseInput() As Vector2
-        Dim a As New Pointer(GetType(Integer))
-        Dim b As New Pointer(GetType(Integer))
-        [Function].Call("GET_MOUSE_INPUT", a, b)
-        Return New Vector2(Single.Parse(a.Value), Single.Parse(b.Value))
+        Dim resultPointerX As New Pointer(GetType(Integer))
+        Dim resultPointerY As New Pointer(GetType(Integer))
+        [Function].Call("GET_MOUSE_INPUT", resultPointerX, resultPointerY)
+        Return New Vector2(resultPointerX.Value, resultPointerY.Value)
     End Function
 
 
@@ -113,7 +113,7 @@ Module Globals
         Dim RandomNumber = New Pointer(GetType(Integer))
         RandomNumber.SetValue(Low)
         [Function].Call("GENERATE_RANDOM_INT_IN_RANGE", Low, High, RandomNumber)
-        Return Integer.Parse(RandomNumber.Value)
+        Return RandomNumber.Value
     End Function
 
 
