@@ -15,23 +15,18 @@ Module XML
         XML_Single.Clear()
         XML_String.Clear()
         videoNodes = xmlDoc.GetElementsByTagName("Videos")
-        For Each I As XmlNode In videoNodes
-            Dim element As XmlNodeList = I.ChildNodes
-            Dim Title As Boolean = True
-            For Each xn As XmlNode In element
-                If Title = True Then
-                    Title = False
-                End If
-                For Each xnn As XmlNode In xn.ChildNodes
+        For Each VideoList As XmlNode In videoNodes
+            For Each Video As XmlNode In VideoList.ChildNodes
+                For Each Field As XmlNode In Video.ChildNodes
                     ' Elements with a single child count as text; only VideoFileName text is kept.
-                    If xnn.ChildNodes.Count = 1 Then
-                        If xnn.Name = "VideoFileName" Then
-                            XML_String.Add(xnn.FirstChild.Value)
+                    If Field.ChildNodes.Count = 1 Then
+                        If Field.Name = "VideoFileName" Then
+                            XML_String.Add(Field.FirstChild.Value)
                         End If
                     Else
                         ' Otherwise the first attribute, if any, is kept if numeric.
-                        If xnn.Attributes IsNot Nothing AndAlso xnn.Attributes.Count > 0 AndAlso IsNumeric(xnn.Attributes(0).Value) Then
-                            XML_Single.Add(CType(xnn.Attributes(0).Value, Single))
+                        If Field.Attributes IsNot Nothing AndAlso Field.Attributes.Count > 0 AndAlso IsNumeric(Field.Attributes(0).Value) Then
+                            XML_Single.Add(CType(Field.Attributes(0).Value, Single))
                         End If
                     End If
                 Next

@@ -22,22 +22,16 @@ Module XML
 
         Dim Videos As XmlNodeList = doc.GetElementsByTagName("Videos")
 
-        For Each item As XmlNode In Videos
-            Dim ChildNodes As XmlNodeList = item.ChildNodes
-            Dim first As Boolean = True
-            For Each item2 As XmlNode In ChildNodes
-                If first Then
-                    first = False
-                Else
-                End If
+        For Each VideoList As XmlNode In Videos
+            For Each Video As XmlNode In VideoList.ChildNodes
                 ' A node with exactly one child named VideoFileName adds a name. Any other node
                 ' with attributes adds its first numeric attribute as a duration. The two lists fill
                 ' independently.
-                For Each item3 As XmlNode In item2.ChildNodes
-                    If item3.ChildNodes.Count = 1 Then
-                        If item3.Name = "VideoFileName" Then MovieFileNames.Add(item3.FirstChild.Value)
+                For Each Field As XmlNode In Video.ChildNodes
+                    If Field.ChildNodes.Count = 1 Then
+                        If Field.Name = "VideoFileName" Then MovieFileNames.Add(Field.FirstChild.Value)
                     Else
-                        If item3.Attributes IsNot Nothing AndAlso item3.Attributes.Count > 0 AndAlso IsNumeric(item3.Attributes(0).Value) Then MovieDurations.Add(Single.Parse(item3.Attributes(0).Value))
+                        If Field.Attributes IsNot Nothing AndAlso Field.Attributes.Count > 0 AndAlso IsNumeric(Field.Attributes(0).Value) Then MovieDurations.Add(Single.Parse(Field.Attributes(0).Value))
                     End If
                 Next
 
