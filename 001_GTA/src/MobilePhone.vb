@@ -433,8 +433,8 @@ Public Class MobilePhone
 #End Region
 
 #Region "Contacts Events"
-    Private Sub OnContactEvent(m As PhoneContacts.ContactEventType, Sender As String, Message As String) Handles Contacts.ContactEvent
-        Select Case m
+    Private Sub OnContactEvent(EventType As PhoneContacts.ContactEventType, Sender As String, Message As String) Handles Contacts.ContactEvent
+        Select Case EventType
             Case PhoneContacts.ContactEventType.IncomingCall
             Case PhoneContacts.ContactEventType.IncomingSMS
                 ' Index 1 of PHONE_MENU is taken as the messages entry, so the main menu needs at
@@ -457,9 +457,9 @@ Public Class MobilePhone
 #End Region
 
 #Region "Media Events"
-    Private Sub OnMediaEvent(m As PhoneMedia.MediaEventType, Sender As String, Message As String) Handles Media.MediaEvent
+    Private Sub OnMediaEvent(EventType As PhoneMedia.MediaEventType, Sender As String, Message As String) Handles Media.MediaEvent
         Dim MenuPresets As Collection(Of MenuItem)
-        Select Case m
+        Select Case EventType
             Case PhoneMedia.MediaEventType.LoadingMovie
                 'Pre-Set menu for TV
                 MenuPresets = New Collection(Of MenuItem)
@@ -496,7 +496,7 @@ Public Class MobilePhone
 
     End Sub
     Sub Reply()
-        PHONE_SUB_TASK = 4
+        PHONE_SUB_TASK = PhoneEventType.Keyboard
     End Sub
     Private Sub loopKeyboard()
         Dim key As New GTA.Native.Pointer(GetType(Integer))
@@ -540,15 +540,15 @@ Public Class MobilePhone
 #End Region
 
 #Region "Menu Functions"
-    Private Sub sendEvents(ByVal PhoneTaskID As PhoneEventType, ByVal e As Collection(Of MenuItem), Optional ByVal SelectedDefault As Integer = 0)
+    Private Sub sendEvents(ByVal PhoneTaskID As PhoneEventType, ByVal Menu As Collection(Of MenuItem), Optional ByVal SelectedDefault As Integer = 0)
         ' Callers pass SelectedItem as SelectedDefault, so checking the count against SelectedItem
         ' covers the index used below. A missing or too-short menu raises PhoneError instead.
-        If e Is Nothing Then
+        If Menu Is Nothing Then
             RaiseEvent PhoneEvents(PhoneEventType.PhoneError, "phone", "Menu error", SelectedDefault)
-        ElseIf e.Count <= SelectedItem Then
+        ElseIf Menu.Count <= SelectedItem Then
             RaiseEvent PhoneEvents(PhoneEventType.PhoneError, "phone", "Menu error", SelectedDefault)
         Else
-            RaiseEvent PhoneEvents(PhoneTaskID, e(SelectedDefault).Name, e(SelectedDefault).Message, SelectedDefault)
+            RaiseEvent PhoneEvents(PhoneTaskID, Menu(SelectedDefault).Name, Menu(SelectedDefault).Message, SelectedDefault)
         End If
     End Sub
     Public Sub ShowMainMenu()
@@ -578,8 +578,8 @@ Public Class MobilePhone
             PHONE_SUB_TASK = 2
         End If
     End Sub
-    Private Sub OnCameraEvent(ByVal e As PhoneCamera.PhoneCameraEventType, ByVal sender As String, ByVal Message As String) Handles Camera.PhoneCameraEvent
-        Select Case e
+    Private Sub OnCameraEvent(ByVal EventType As PhoneCamera.PhoneCameraEventType, ByVal sender As String, ByVal Message As String) Handles Camera.PhoneCameraEvent
+        Select Case EventType
             Case PhoneCamera.PhoneCameraEventType.CameraOn
                 Dim MenuPresets As New Collection(Of MenuItem)
                 HUD.DISPLAYING_MENU_P = HUD.DISPLAYING_MENU
@@ -607,8 +607,6 @@ Public Class MobilePhone
         End If
     End Sub
     Private Sub loopCallNumber(ByVal Number As String)
-        Dim SOUND_KEY_DIGIT As Integer = 0
-
         ' At most one digit tone plays per tick. The cursor advances only when KeyTone actually
         ' played the tone, so each digit waits for the previous one; other characters are skipped.
         ' While digits remain, the ring deadline keeps moving 10000 ahead on timer A.
@@ -616,7 +614,6 @@ Public Class MobilePhone
             If IsNumeric(Contacts.NUMBER_ARRAY(Contacts.CALL_SUB_TASK)) Then
                 If Media.KeyTone(Single.Parse(Contacts.NUMBER_ARRAY(Contacts.CALL_SUB_TASK))) Then
                     Contacts.CALL_SUB_TASK += 1
-                    SOUND_KEY_DIGIT += 1
                 End If
             Else
                 Contacts.CALL_SUB_TASK += 1
@@ -795,8 +792,8 @@ Public Class MobilePhone
     Private Sub drawFakePhone(Optional ByVal targetID As Integer = -1, Optional ByVal PreventEvents As Boolean = False)
         Dim RenderID As Integer = getPhoneRenderID()
         If targetID >= 0 Then RenderID = targetID
-        Dim output As New GTA.Native.Pointer(GetType(Integer))
-        Native.Function.Call("GET_SCREEN_VIEWPORT_ID", output)
+        Dim SavedViewPort As New GTA.Native.Pointer(GetType(Integer))
+        Native.Function.Call("GET_SCREEN_VIEWPORT_ID", SavedViewPort)
         ' All following draw calls go to RenderID until it is set back to 0 at the end. Without
         ' that reset, later drawing by other code would also land on the handset.
         Native.Function.Call("SET_TEXT_RENDER_ID", RenderID)
@@ -884,13 +881,12 @@ Public Class MobilePhone
         If FADEINTO <= 0 Then FADEINTO = 0
         Native.Function.Call("SET_TEXT_RENDER_ID", 0)
     End Sub
-    Private Sub drawTimer(ByVal tMr As Integer)
+    Private Sub drawTimer(ByVal EndTime As Integer)
         ' The remaining time is the end time minus timer A. At zero or below, the host is told once
         ' that the movie ended and, if another title exists, which index to advance to. The wheel
         ' moves the index by one, clamped to 0 and the last title, and raises "advance" even at the
         ' ends.
-        Dim t As String = tMr - getTimerA()
-        If t <= 0 Then
+        If EndTime - getTimerA() <= 0 Then
             RaiseEvent PhoneEvents(PhoneEventType.TV, "playlist", "movieend", TV_PLAYLIST_INDEX)
             TV_PLAYLIST_INDEX += 1
             If TV_PLAYLIST_INDEX < XML_String.Count Then RaiseEvent PhoneEvents(PhoneEventType.TV, "playlist", "advance", TV_PLAYLIST_INDEX)
