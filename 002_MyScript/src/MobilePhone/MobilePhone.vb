@@ -248,22 +248,22 @@ Namespace MobilePhone
 
 #Region "Private Methods"
 
-        Private Sub sendEvents(ByVal PhoneTaskID As PhoneEventType, ByVal e As Collection(Of MenuItem), Optional ByVal SelectedDefault As Integer = 0)
-            If e Is Nothing Then
+        Private Sub sendEvents(ByVal PhoneTaskID As PhoneEventType, ByVal Menu As Collection(Of MenuItem), Optional ByVal SelectedDefault As Integer = 0)
+            If Menu Is Nothing Then
                 RaiseEvent PhoneEvents(PhoneEventType.PhoneError, "phone", "Menu error", SelectedDefault)
                 Exit Sub
             End If
             ' An index outside the menu raises PhoneError instead of a navigation event, so
             ' handlers never receive an item that does not exist.
-            If e.Count <= SelectedDefault Or SelectedDefault < 0 Then
+            If Menu.Count <= SelectedDefault Or SelectedDefault < 0 Then
                 RaiseEvent PhoneEvents(PhoneEventType.PhoneError, "phone", "Menu error", SelectedDefault)
             Else
-                RaiseEvent PhoneEvents(PhoneTaskID, e.Item(SelectedDefault).Name, e.Item(SelectedDefault).Message, SelectedDefault)
+                RaiseEvent PhoneEvents(PhoneTaskID, Menu.Item(SelectedDefault).Name, Menu.Item(SelectedDefault).Message, SelectedDefault)
             End If
         End Sub
 
-        Private Sub contactEventHandler(ByVal m As PhoneContacts.ContactEventType, ByVal Sender As String, ByVal Message As String) Handles Contacts.ContactEvent
-            Select Case m
+        Private Sub contactEventHandler(ByVal EventType As PhoneContacts.ContactEventType, ByVal Sender As String, ByVal Message As String) Handles Contacts.ContactEvent
+            Select Case EventType
                 Case PhoneContacts.ContactEventType.IncomingCall
                     ' An incoming call shows the caller as the only item, and back returns to the
                     ' main menu. Setting IN_NUMBER starts the ring loop in the call screen.
@@ -300,8 +300,8 @@ Namespace MobilePhone
             End Select
         End Sub
 
-        Private Sub mediaEventHandler(ByVal m As PhoneMedia.MediaEventType, ByVal Sender As String, ByVal Message As String) Handles Media.MediaEvent
-            Select Case m
+        Private Sub mediaEventHandler(ByVal EventType As PhoneMedia.MediaEventType, ByVal Sender As String, ByVal Message As String) Handles Media.MediaEvent
+            Select Case EventType
                 Case PhoneMedia.MediaEventType.LoadingMovie
                     Dim mList As New Collection(Of MenuItem)
                     HUD.setPreviousDisplayMenu(HUD.getDisplayMenu)
@@ -336,8 +336,8 @@ Namespace MobilePhone
             End Select
         End Sub
 
-        Private Sub cameraEventHandler(ByVal e As PhoneCamera.PhoneCameraEventType, ByVal sender As String, ByVal Message As String) Handles Camera.PhoneCameraEvent
-            Select Case e
+        Private Sub cameraEventHandler(ByVal EventType As PhoneCamera.PhoneCameraEventType, ByVal sender As String, ByVal Message As String) Handles Camera.PhoneCameraEvent
+            Select Case EventType
                 Case PhoneCamera.PhoneCameraEventType.CameraFullScreen
                     RaiseEvent PhoneEvents(PhoneEventType.TV, "camera", "fullscreen", 0)
                 Case PhoneCamera.PhoneCameraEventType.CameraOn
@@ -544,7 +544,6 @@ Namespace MobilePhone
         End Sub
 
         Private Sub loopCallNumber(ByVal Number As String)
-            Dim i As Integer = 0
             ' Each key tone plays one digit. CALL_SUB_TASK moves on only when KeyTone reports
             ' True, so a digit is retried on later frames until its tone is accepted. Any other
             ' character is skipped.
@@ -552,7 +551,6 @@ Namespace MobilePhone
                 If IsNumeric(Contacts.NUMBER_ARRAY(Contacts.CALL_SUB_TASK)) Then
                     If Media.KeyTone(Single.Parse(Contacts.NUMBER_ARRAY(Contacts.CALL_SUB_TASK)), False) = True Then
                         Contacts.CALL_SUB_TASK += 1
-                        i += 1
                     End If
                 Else
                     Contacts.CALL_SUB_TASK += 1
@@ -668,26 +666,26 @@ Namespace MobilePhone
         End Sub
 
         Private Sub loopKeyboard()
-            Dim test As New Native.Pointer(GetType(Integer))
+            Dim key As New Native.Pointer(GetType(Integer))
             ' The flag is cleared while a key is being processed and set again afterwards.
             ' showKeyboard re-arms it.
             If Me.LOOP_KEYBOARD_SAFE_ENTRY = False Then Exit Sub
 
             ' Space, backspace and enter are checked first and exclude each other. Letters are
             ' scanned only when none of them was pressed this frame.
-            If Native.Function.Call(Of Integer)("GET_ASCII_JUST_PRESSED", 32, test) > 0 Then
+            If Native.Function.Call(Of Integer)("GET_ASCII_JUST_PRESSED", 32, key) > 0 Then
                 SMS_REPLY += " "
-            ElseIf Native.Function.Call(Of Integer)("GET_ASCII_JUST_PRESSED", 8, test) > 0 Then
+            ElseIf Native.Function.Call(Of Integer)("GET_ASCII_JUST_PRESSED", 8, key) > 0 Then
                 Me.LOOP_KEYBOARD_SAFE_ENTRY = False
                 If SMS_REPLY.Length = 0 Then
                     Me.LOOP_KEYBOARD_SAFE_ENTRY = True
                     Exit Sub
                 End If
-                Dim cLength As Integer = SMS_REPLY.LastIndexOf("~n~")
+                Dim LastBreakIndex As Integer = SMS_REPLY.LastIndexOf("~n~")
                 ' When the reply ends in a line break, the token and the letter before it are
                 ' removed together. One press then undoes the wrap: "ABCDEFGHIJKL~n~" becomes
                 ' "ABCDEFGHIJK", and the letters of that line count again towards the next break.
-                If cLength > -1 And cLength = SMS_REPLY.Length - 3 Then
+                If LastBreakIndex > -1 And LastBreakIndex = SMS_REPLY.Length - 3 Then
                     SMS_REPLY = SMS_REPLY.Remove(SMS_REPLY.Length - 3)
                     If SMS_REPLY.Length > 0 Then SMS_REPLY = SMS_REPLY.Remove(SMS_REPLY.Length - 1)
                     Me.MSG_BUFFER = Split(SMS_REPLY, "~n~").Last().Replace(" ", "")
@@ -697,7 +695,7 @@ Namespace MobilePhone
                 End If
                 Me.LOOP_KEYBOARD_SAFE_ENTRY = True
 
-            ElseIf Native.Function.Call(Of Integer)("GET_ASCII_JUST_PRESSED", 13, test) > 0 Then
+            ElseIf Native.Function.Call(Of Integer)("GET_ASCII_JUST_PRESSED", 13, key) > 0 Then
                 ' The reply is cleared before the events are raised. Neither event carries the
                 ' typed text.
                 SMS_REPLY = ""
@@ -709,9 +707,9 @@ Namespace MobilePhone
 
                 ' A-Z
                 For i As Integer = 65 To 90
-                    Native.Function.Call(Of Integer)("GET_ASCII_JUST_PRESSED", i, test)
+                    Native.Function.Call(Of Integer)("GET_ASCII_JUST_PRESSED", i, key)
                     ' The result is read back from the pointer, not from the call's return value.
-                    If Integer.Parse(test.Value.ToString) > 0 Then
+                    If key.Value > 0 Then
                         Dim c As String = Globals.AsciiToString(i)
                         Me.MSG_BUFFER &= c
                         ' MSG_BUFFER counts the letters on the current line. When the 12th letter
@@ -741,11 +739,11 @@ Namespace MobilePhone
 #Region "Draw screen"
 
         Private Sub drawFakePhone(Optional ByVal targetID As Integer = -1, Optional ByVal PreventEvents As Boolean = False, Optional ByVal BroadcastToGameScreen As Boolean = False)
-            Dim TEXTURE_DICTIONARY As Integer = getPhoneRenderID()
+            Dim RenderID As Integer = getPhoneRenderID()
             ' A target of 0 or more replaces the phone's own render ID. Main passes 0 for the
             ' all-screens pass.
             If targetID >= 0 Then
-                TEXTURE_DICTIONARY = targetID
+                RenderID = targetID
             End If
             Dim SavedViewPort As New Native.Pointer(GetType(Integer))
 
@@ -757,7 +755,7 @@ Namespace MobilePhone
 
             Native.Function.Call("GET_SCREEN_VIEWPORT_ID", SavedViewPort)
 
-            If BroadcastToGameScreen = False Then Native.Function.Call("SET_TEXT_RENDER_ID", TEXTURE_DICTIONARY)
+            If BroadcastToGameScreen = False Then Native.Function.Call("SET_TEXT_RENDER_ID", RenderID)
 
             If SelectedItem >= HUD.getDisplayMenu.Count And HUD.getDisplayMenu.Count > 0 Then
                 SelectedItem = HUD.getDisplayMenu.Count - 1
@@ -768,31 +766,31 @@ Namespace MobilePhone
 
             Select Case PHONE_SUB_TASK
                 Case PhoneSubTask.DRAW_OFF
-                    clearScreen(TEXTURE_DICTIONARY)
+                    clearScreen(RenderID)
                     Native.Function.Call("DRAW_RECT", 0.5, 0.5, 1.0, 1.0, HUD.getBackgroundColor.Red, HUD.getBackgroundColor.Green, HUD.getBackgroundColor.Blue, 255)
                     Me.Enabled = False
 
                 Case PhoneSubTask.DRAW_MENU
-                    clearScreen(TEXTURE_DICTIONARY)
+                    clearScreen(RenderID)
                     If PreventEvents = False Then loopPhoneMain()
                     Native.Function.Call("DRAW_RECT", 0.5, 0.5, 1.0, 1.0, HUD.getBackgroundColor.Red, HUD.getBackgroundColor.Green, HUD.getBackgroundColor.Blue, 255)
                     drawfakePhoneMenu()
 
                 Case PhoneSubTask.DRAW_SCREEN
-                    clearScreen(TEXTURE_DICTIONARY)
+                    clearScreen(RenderID)
                     If PreventEvents = False Then loopPhoneMain()
                     Native.Function.Call("DRAW_RECT", 0.5, 0.5, 1.0, 1.0, HUD.getBackgroundColor.Red, HUD.getBackgroundColor.Green, HUD.getBackgroundColor.Blue, HUD.getBackgroundColor.Alpha)
                     drawfakePhoneMenu()
 
 
                 Case PhoneSubTask.DRAW_IMAGE
-                    clearScreen(TEXTURE_DICTIONARY)
+                    clearScreen(RenderID)
                     If Media.FAKE_DICTIONARY > 0 And Media.FAKE_PHOTO > 0 Then
                         If PreventEvents = False Then loopPhoneMain()
                         If PreventEvents = False Then loopImageViewer()
                         ' On a nonzero render target the photo is drawn at half height. The camera
                         ' branch below makes the same split by testing for 0.
-                        If TEXTURE_DICTIONARY > 0 Then
+                        If RenderID > 0 Then
                             Native.Function.Call("DRAW_SPRITE", Media.FAKE_PHOTO, 0.5, 0.5, 1.0 * PHOTO_ZOOM, 0.5 * PHOTO_ZOOM, _
                                                     0, 255, 255, 255, 255)
                         Else
@@ -801,11 +799,11 @@ Namespace MobilePhone
                         End If
                     End If
                 Case PhoneSubTask.DRAW_CAMERA
-                    clearScreen(TEXTURE_DICTIONARY)
+                    clearScreen(RenderID)
                     If PreventEvents = False Then watchCellCamCommands()
                     If PreventEvents = False Then loopPhoneMain()
 
-                    If TEXTURE_DICTIONARY = 0 Then
+                    If RenderID = 0 Then
                         Native.Function.Call("DRAW_SPRITE_PHOTO", 0.5, 0.5, 1.0, 1.0, 0.0, 255, 255, 255, 255)
                     Else
                         Native.Function.Call("DRAW_SPRITE_PHOTO", 0.5, 0.5, 1.0, 0.5, 0.0, 255, 255, 255, 255)
@@ -813,7 +811,7 @@ Namespace MobilePhone
                     End If
 
                 Case PhoneSubTask.DRAW_KEYBOARD
-                    clearScreen(TEXTURE_DICTIONARY)
+                    clearScreen(RenderID)
                     If PreventEvents = False Then loopKeyboard()
                     Native.Function.Call("DRAW_RECT", 0.5, 0.5, 1.0, 1.0, HUD.getBackgroundColor.Red, HUD.getBackgroundColor.Green, _
                                          HUD.getBackgroundColor.Blue, HUD.getBackgroundColor.Alpha)
@@ -867,7 +865,7 @@ Namespace MobilePhone
                     drawfakePhoneMenu()
 
                 Case PhoneSubTask.DRAW_IDLE
-                    clearScreen(TEXTURE_DICTIONARY)
+                    clearScreen(RenderID)
                     Native.Function.Call("DRAW_RECT", 0.5, 0.5, 1.0, 1.0, HUD.getBackgroundColor.Red, HUD.getBackgroundColor.Green, HUD.getBackgroundColor.Blue, 255)
 
                     If Me.DRAW_WALLPAPER And Media.FAKE_DICTIONARY > 0 And Media.FAKE_PHOTO > 0 Then
@@ -891,12 +889,12 @@ Namespace MobilePhone
 
         End Sub
 
-        Private Sub drawTimer(ByVal tMr As Single)
+        Private Sub drawTimer(ByVal EndTime As Single)
 
-            ' tMr is the movie's end time on timer A. "movieend" fires once, as the end time is then
-            ' moved out of reach. "advance" fires only while the next index is still within
+            ' EndTime is the movie's end time on timer A. "movieend" fires once, as the end time is
+            ' then moved out of reach. "advance" fires only while the next index is still within
             ' XML.MovieFileNames.
-            If tMr - getTimerA() <= 0 Then
+            If EndTime - getTimerA() <= 0 Then
                 RaiseEvent PhoneEvents(PhoneEventType.TV, "playlist", "movieend", Media.TV_PLAYLIST_INDEX)
                 Media.TV_PLAYLIST_INDEX += 1
                 If Media.TV_PLAYLIST_INDEX < XML.MovieFileNames.Count Then
