@@ -469,9 +469,9 @@ Public Class MobilePhone
     Public Event PhoneEvents(ByVal EVENTID As PhoneEventType, Sender As String, Message As String, ItemIndexInCurrentMenu As Int32)
 
     Private Function getPhoneRenderID() As Int32
-        Dim param0 As New Pointer(GetType(Int32))
-        Native.Function.Call("GET_MOBILE_PHONE_RENDER_ID", param0)
-        getPhoneRenderID = Int32.Parse(CStr(param0.Value))
+        Dim RenderID As New Pointer(GetType(Int32))
+        Native.Function.Call("GET_MOBILE_PHONE_RENDER_ID", RenderID)
+        getPhoneRenderID = RenderID.Value
     End Function
 
     Public Function getState() As Int32
@@ -721,7 +721,6 @@ Public Class MobilePhone
     End Sub
     Private Sub loopCallNumber(ByVal Number As String)
 
-        Dim KeyPressed As Int32 = 0
         ' At most one character is dialled per frame. CALL_SUB_TASK only advances once KeyTone
         ' actually starts a tone, so each digit waits for the previous tone to finish. Any other
         ' character is skipped.
@@ -729,7 +728,6 @@ Public Class MobilePhone
             If IsNumeric(Me.Contacts.NUMBER_ARRAY(Me.Contacts.CALL_SUB_TASK)) Then
                 If Me.Media.KeyTone(Single.Parse(Me.Contacts.NUMBER_ARRAY(Me.Contacts.CALL_SUB_TASK))) = True Then
                     Me.Contacts.CALL_SUB_TASK += 1
-                    KeyPressed += 1
 
                 End If
             Else
@@ -876,21 +874,21 @@ Public Class MobilePhone
         ' LOOP_KEYBOARD_SAFE_ENTRY is cleared while the buffers are being edited and set again
         ' afterwards. While it is False, the whole keyboard step is skipped.
         If Me.LOOP_KEYBOARD_SAFE_ENTRY = False Then Exit Sub
-        Dim JPkey As New Pointer(GetType(Int32))
-        If Native.Function.Call(Of Int32)("GET_ASCII_JUST_PRESSED", 32, JPkey) > 0 Then
+        Dim key As New Pointer(GetType(Int32))
+        If Native.Function.Call(Of Int32)("GET_ASCII_JUST_PRESSED", 32, key) > 0 Then
             SMS_REPLY += " "
-        ElseIf Native.Function.Call(Of Int32)("GET_ASCII_JUST_PRESSED", 8, JPkey) > 0 Then
+        ElseIf Native.Function.Call(Of Int32)("GET_ASCII_JUST_PRESSED", 8, key) > 0 Then
             Me.LOOP_KEYBOARD_SAFE_ENTRY = False
             If Me.SMS_REPLY.Length = 0 Then
                 Me.LOOP_KEYBOARD_SAFE_ENTRY = True
                 Exit Sub
             End If
 
-            Dim PosOfLastDateChangeTag As Int32 = Me.SMS_REPLY.LastIndexOf("~n~")
+            Dim LastBreakIndex As Int32 = Me.SMS_REPLY.LastIndexOf("~n~")
             ' A trailing "~n~" is the line break added after every 12 letters. Backspace removes
             ' the tag together with the letter before it, so "ABCDEFGHIJKL~n~" becomes
             ' "ABCDEFGHIJK".
-            If PosOfLastDateChangeTag > -1 And PosOfLastDateChangeTag = Me.SMS_REPLY.Length - 3 Then
+            If LastBreakIndex > -1 And LastBreakIndex = Me.SMS_REPLY.Length - 3 Then
                 Me.SMS_REPLY = Me.SMS_REPLY.Remove(Me.SMS_REPLY.Length - 3)
                 If Me.SMS_REPLY.Length > 0 Then
                     Me.SMS_REPLY = Me.SMS_REPLY.Remove(Me.SMS_REPLY.Length - 1)
@@ -905,7 +903,7 @@ Public Class MobilePhone
                 'AS PROOF OF CONCEPT WE ONLY SUPPRESS LAST CHAR
             End If
             Me.LOOP_KEYBOARD_SAFE_ENTRY = True
-        ElseIf Native.Function.Call(Of Int32)("GET_ASCII_JUST_PRESSED", 13, JPkey) > 0 Then
+        ElseIf Native.Function.Call(Of Int32)("GET_ASCII_JUST_PRESSED", 13, key) > 0 Then
             ' The typed text is discarded here; neither event below carries it.
             Me.SMS_REPLY = ""
 
@@ -917,10 +915,10 @@ Public Class MobilePhone
 
             Dim newKey As String
             Me.LOOP_KEYBOARD_SAFE_ENTRY = False
-            For JPkey2 As Int32 = 65 To 90
-                Native.Function.Call(Of Int32)("GET_ASCII_JUST_PRESSED", JPkey2, JPkey)
-                If Int32.Parse(CStr(JPkey.Value)) > 0 Then
-                    newKey = AsciiToString(JPkey2)
+            For index As Int32 = 65 To 90
+                Native.Function.Call(Of Int32)("GET_ASCII_JUST_PRESSED", index, key)
+                If key.Value > 0 Then
+                    newKey = AsciiToString(index)
                     Me.MSG_BUFFER += newKey
                     ' Only letters count toward the 12; spaces do not. The buffer is emptied after
                     ' each break, so the next line counts from zero.
@@ -929,7 +927,7 @@ Public Class MobilePhone
                         newKey += "~n~"
                     End If
                     Me.SMS_REPLY += newKey
-                    RaiseEvent PhoneEvents(PhoneEventType.Keyboard, "key", AsciiToString(JPkey2), -1)
+                    RaiseEvent PhoneEvents(PhoneEventType.Keyboard, "key", AsciiToString(index), -1)
                     ' Only the first pressed letter found is taken per frame, searching from A to
                     ' Z.
                     Exit For
@@ -969,13 +967,13 @@ Public Class MobilePhone
     ''' Reports the Name and Message of the item at SelectedDefault. A missing menu or an
     ''' out-of-range index raises PhoneError "Menu error" instead.
     ''' </summary>
-    Private Sub sendEvents(ByVal PhoneTaskID As PhoneEventType, ByVal e As Collection(Of MenuItem), Optional ByVal SelectedDefault As Int32 = 0)
-        If e Is Nothing Then
+    Private Sub sendEvents(ByVal PhoneTaskID As PhoneEventType, ByVal Menu As Collection(Of MenuItem), Optional ByVal SelectedDefault As Int32 = 0)
+        If Menu Is Nothing Then
             RaiseEvent PhoneEvents(PhoneEventType.PhoneError, "phone", "Menu error", SelectedDefault)
-        ElseIf e.Count <= SelectedDefault Or SelectedDefault < 0 Then
+        ElseIf Menu.Count <= SelectedDefault Or SelectedDefault < 0 Then
             RaiseEvent PhoneEvents(PhoneEventType.PhoneError, "phone", "Menu error", SelectedDefault)
         Else
-            RaiseEvent PhoneEvents(PhoneTaskID, e.Item(SelectedDefault).Name, e.Item(SelectedDefault).Message, SelectedDefault)
+            RaiseEvent PhoneEvents(PhoneTaskID, Menu.Item(SelectedDefault).Name, Menu.Item(SelectedDefault).Message, SelectedDefault)
         End If
     End Sub
 
@@ -1094,14 +1092,14 @@ Public Class MobilePhone
         If targetID >= 0 Then
             phoneRenderID = targetID
         End If
-        Dim param0 As New Pointer(GetType(Int32))
+        Dim SavedViewPort As New Pointer(GetType(Int32))
         ' Once ENABLED is False, every state except DRAW_OFF draws nothing. The DRAW_OFF case
         ' clears ENABLED, and only Create sets it again.
         If Me.ENABLED = False And PHONE_SUB_TASK <> PhoneSubTask.DRAW_OFF Then
             Exit Sub
         End If
 
-        Native.Function.Call("GET_SCREEN_VIEWPORT_ID", param0)
+        Native.Function.Call("GET_SCREEN_VIEWPORT_ID", SavedViewPort)
         Native.Function.Call("SET_TEXT_RENDER_ID", phoneRenderID)
 
 
@@ -1201,7 +1199,7 @@ Public Class MobilePhone
                 End If
                 Native.Function.Call("SET_TEXT_FONT", Me.HUD.HUD_FONT)
 
-                Native.Function.Call("SET_TEXT_COLOUR", 255, 255, 255, CInt(255))
+                Native.Function.Call("SET_TEXT_COLOUR", 255, 255, 255, 255)
                 Native.Function.Call("SET_TEXT_SCALE", HUD.HUD_TEXT_SIZE_NORMAL, HUD.HUD_TEXT_SIZE_NORMAL)
                 Native.Function.Call("SET_TEXT_CENTRE", True)
                 Native.Function.Call("DISPLAY_TEXT_WITH_LITERAL_STRING", 0.5, 0.2, "STRING", Me.SMS_REPLY)
@@ -1264,13 +1262,11 @@ Public Class MobilePhone
 
     End Sub
 
-    Private Sub drawTimer(ByVal tMr As Single)
-
-        Dim rd As String = (tMr - getTimerA())
+    Private Sub drawTimer(ByVal EndTime As Single)
 
         ' Once the deadline has passed, "movieend" and "advance" are raised once: MOVIE_DURATION is
         ' then moved out of reach until a new movie is loaded.
-        If (tMr - getTimerA()) <= 0 Then
+        If (EndTime - getTimerA()) <= 0 Then
             RaiseEvent PhoneEvents(PhoneEventType.TV, "playlist", "movieend", TV_PLAYLIST_INDEX)
             TV_PLAYLIST_INDEX += 1
             If TV_PLAYLIST_INDEX < XML.XML_String.Count Then
@@ -1302,7 +1298,7 @@ Public Class MobilePhone
     Private Sub draw_fakePhoneMenu()
 
         Dim ItemIndex As Int32 = 0
-        Dim ZPOSITION As Double = 0.05 'INCREMENT RESTRAINTS ON (Y) AXIS SCREEN
+        Dim YPOSITION As Double = 0.05 'INCREMENT RESTRAINTS ON (Y) AXIS SCREEN
         'FONT POSITION
         For Each M As MenuItem In Me.HUD.DISPLAYING_MENU
             ' The selected row uses the zoom text size, a drop shadow and the optional text
@@ -1322,9 +1318,9 @@ Public Class MobilePhone
             End If
             Native.Function.Call("SET_TEXT_FONT", HUD.HUD_FONT)
             Native.Function.Call("SET_TEXT_CENTRE", True)
-            Native.Function.Call("DISPLAY_TEXT_WITH_LITERAL_STRING", 0.5, ZPOSITION + SCREEN_OFFSET, "STRING", M.Name)
+            Native.Function.Call("DISPLAY_TEXT_WITH_LITERAL_STRING", 0.5, YPOSITION + SCREEN_OFFSET, "STRING", M.Name)
             ' Rows are 0.2 apart starting at 0.05, so five rows fill one screen height.
-            ZPOSITION += 0.2
+            YPOSITION += 0.2
             ItemIndex += 1
 
 
