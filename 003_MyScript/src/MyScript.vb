@@ -12,13 +12,13 @@ Public Class MyScript
     WithEvents Mobile As MobilePhone
     Public Sub New()
         Mobile = New MobilePhone()
-        Dim F As New Collection(Of MobilePhone.MenuItem)
+        Dim myPhoneMenu As New Collection(Of MobilePhone.MenuItem)
         ' The ~w~, ~r~, ~g~ and ~b~ prefixes give each Welcome entry its colour.
-        Mobile.HUD.addMenuItem(F, "MyMod", "~w~Welcome")
-        Mobile.HUD.addMenuItem(F, "Menu1", "~r~Welcome")
-        Mobile.HUD.addMenuItem(F, "Menu2", "~g~Welcome")
-        Mobile.HUD.addMenuItem(F, "Menu3", "~b~Welcome")
-        Mobile.HUD.setMainMenu(F)
+        Mobile.HUD.addMenuItem(myPhoneMenu, "MyMod", "~w~Welcome")
+        Mobile.HUD.addMenuItem(myPhoneMenu, "Menu1", "~r~Welcome")
+        Mobile.HUD.addMenuItem(myPhoneMenu, "Menu2", "~g~Welcome")
+        Mobile.HUD.addMenuItem(myPhoneMenu, "Menu3", "~b~Welcome")
+        Mobile.HUD.setMainMenu(myPhoneMenu)
         Mobile.Media = New MyMedia()
     End Sub
     Public Sub MobileEvents(EventType As MobilePhone.PhoneEventType, Sender As String, Message As String, Index As Integer) Handles Mobile.PhoneEvents
@@ -41,7 +41,7 @@ Public Class MyScript
         Public Sub New()
 
         End Sub
-        Private Sub X_MediaEvent(EventType As MobilePhone.PhoneMedia.MediaEventType, Sender As String, Message As String) Handles Me.MediaEvent
+        Private Sub MyMedia_MediaEvent(EventType As MobilePhone.PhoneMedia.MediaEventType, Sender As String, Message As String) Handles Me.MediaEvent
             Select Case EventType
                 Case MobilePhone.PhoneMedia.MediaEventType.LoadingPhoto
                     ' A completed load shows nothing.
