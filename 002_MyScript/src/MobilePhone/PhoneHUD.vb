@@ -34,10 +34,10 @@ Public Class PhoneHUD
     Public Function addMenuItem(ByVal Menu As Collections.ObjectModel.Collection(Of MenuItem), ByVal Name As String, Optional Message As String = "") As Integer
         ' This function attempts to add a menu item to the menu exclusively based on it's name. It can be used for applications on all screens
         ' Important note; the values are returned based on their count before being added to the Menu
-        Dim MenuItem As Integer = Menu.Count
+        Dim Index As Integer = Menu.Count
         Dim newMenuItem As New MenuItem(Name, False, New Collections.ObjectModel.Collection(Of MenuItem), Message)
         Menu.Add(newMenuItem)
-        Return MenuItem
+        Return Index
     End Function
     ''' <summary>
     ''' Returns the new item's index in Menu.SubMenu, or -1 when Menu is Nothing. The item is
@@ -48,9 +48,9 @@ Public Class PhoneHUD
         ' It returns -1 if it fails to add the submenu due to it not selecting a valid MenuItem from the Displaying Menu
         If Menu Is Nothing Then Return -1
         Dim newMenuItem As New MenuItem(Name, False, New Collections.ObjectModel.Collection(Of MenuItem), Message)
-        Dim MenuItem As Integer = Menu.SubMenu.Count
+        Dim Index As Integer = Menu.SubMenu.Count
        Menu.SubMenu.Add(newMenuItem)
-        Return MenuItem
+        Return Index
     End Function
     ''' <summary>
     ''' Copies item references into the existing DISPLAYING_MENU instead of replacing it, so

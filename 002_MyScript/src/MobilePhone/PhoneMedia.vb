@@ -162,7 +162,7 @@ Public Class PhoneMedia
     Public Sub UnloadTextures()
         Me.FAKE_DICTIONARY = 0
         Me.FAKE_PHOTO = 0
-        Call Globals.PHONE_TEXTURES.Release()
+        Globals.PHONE_TEXTURES.Release()
         sendEvents(MediaEventType.UnloadingPhoto, "media", "-1")
     End Sub
     Public Sub endSounds()
